@@ -231,7 +231,7 @@ Partial Public Class TSRServer
 
                                     Try
                                         udplistener = New Sockets.UdpClient
-                                        udplistener.Client.IOControl(SIO_UDP_CONNRESET, New Byte() {Convert.ToByte(False)}, Nothing)
+                                        If Environment.OSVersion.Platform = PlatformID.Win32NT Then udplistener.Client.IOControl(CType(SIO_UDP_CONNRESET, IOControlCode), New Byte() {Convert.ToByte(False)}, Nothing)
                                         udplistener.Client.Bind(New IPEndPoint(IPAddress.Any, ListenPort))
 
                                         'start UDP listener

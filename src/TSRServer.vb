@@ -391,6 +391,74 @@ Partial Public Class TSRServer
         End Try
     End Sub
 
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        If Not Directory.Exists(My.Application.Info.DirectoryPath & "\Logs") Then
+            Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\Logs")
+        End If
+        writer = New StreamWriter(LogFile, True)
+        writer.AutoFlush = True
+        Read_Settings()
+        GetIPList()
+
+        RoutesTable.Columns.Add("Prefix", GetType(String))
+        RoutesTable.Columns.Add("RegEx", GetType(String))
+        RoutesTable.Columns.Add("URI", GetType(String))
+        RoutesTable.Columns.Add("Len", GetType(Integer))
+        ReadRoutes()
+
+        LogSender = New Sockets.UdpClient()
+
+        Try
+            udplistener = New Sockets.UdpClient
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then udplistener.Client.IOControl(CType(SIO_UDP_CONNRESET, IOControlCode), New Byte() {Convert.ToByte(False)}, Nothing)
+            udplistener.Client.Bind(New IPEndPoint(IPAddress.Any, ListenPort))
+
+            UDPSIPThread = New Threading.Thread(AddressOf SIPUDPListener)
+            UDPSIPThread.IsBackground = True
+            UDPSIPThread.Start()
+        Catch ex As Exception
+            UpdateGUI("Status_Label", "Unable to initialize UDP thread [" & ListenPort & "]")
+            WritetoEventLog("Unable to initialize UDP thread [" & ListenPort & "]", EventLogEntryType.Error)
+            If Logging > 0 Then
+                LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Unable to initialize UDP thread [" & ListenPort & "]" & vbCrLf)
+                LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & If(Developer, ex.ToString(), ex.Message.Replace(vbCrLf, " ")) & vbCrLf)
+            End If
+        End Try
+
+        Try
+            Dim Counters() As PerformanceCounter = {totalUsedMemoryCnt, ItemsinMemoryCacheCnt, SIPReqRecvdCnt, SIPReqRecvdRateCnt, SIPSuccCnt, MemCacheRepliesCnt, SIPFailCnt}
+            Dim CounterNames() As String = {"Total used memory (KB)", "Items in memory cache", "SIP requests received", "SIP requests received/sec", "SIP successful replies", "Memory cache replies", "SIP failed replies"}
+            If Not PerformanceCounterCategory.Exists("TSRServer") Then
+                Dim CounterData As New CounterCreationDataCollection
+                For Each CounterName As String In CounterNames
+                    CounterData.Add(New CounterCreationData(CounterName, CounterName, PerformanceCounterType.NumberOfItems64))
+                Next
+                PerformanceCounterCategory.Create("TSRServer", "TSRServer counters", PerformanceCounterCategoryType.SingleInstance, CounterData)
+            End If
+            For idx As Integer = 0 To Counters.Length - 1
+                Counters(idx).CategoryName = "TSRServer"
+                Counters(idx).CounterName = CounterNames(idx)
+                Counters(idx).ReadOnly = False
+                Counters(idx).RawValue = 0
+            Next
+            PerformanceCounterInitialized = True
+        Catch ex As Exception
+            WritetoEventLog("Service counters could not be initialized; " & ex.Message, EventLogEntryType.Warning)
+        End Try
+
+        StartTime = Date.Parse(Now.Date & " 00:00:00")
+        Timer.Interval = 1000
+        AddHandler Timer.Elapsed, AddressOf Timer_Tick
+        Timer.Start()
+
+        AddHandler NetworkChange.NetworkAddressChanged, AddressOf AddressChangedCallback
+
+        If Logging > 0 Then
+            LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - TSRServer started, listening on port " & ListenPort & "." & vbCrLf)
+        End If
+        WritetoEventLog("TSRServer started, listening on port " & ListenPort & ".", EventLogEntryType.Information)
+    End Sub
+
     Protected Overrides Sub OnStop()
         Try
             Dim StopSender As New Sockets.UdpClient()
