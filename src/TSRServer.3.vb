@@ -597,6 +597,7 @@ Partial Public Class TSRServer
                     contactport = senderport
                 ElseIf ruri = "Failed" Then
                     newline = "SIP/2.0 416 Unsupported URI Scheme" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                    loopfound = True
                     contactip = sender
                     contactport = senderport
                 ElseIf Method <> "OPTIONS" AndAlso maxforw = 0 Then
