@@ -27,6 +27,7 @@ Partial Public Class TSRServer
                         tmpDR.Item(0) = Parameters.Item("prefix")
                         tmpDR.Item(1) = Parameters.Item("regex")
                         tmpDR.Item(2) = Parameters.Item("uri")
+                        tmpDR.Item(3) = CStr(Parameters.Item("prefix")).Length
                         RoutesTable.Rows.Add(tmpDR)
                     End If
 
@@ -159,8 +160,9 @@ Partial Public Class TSRServer
                 ' The writer creates a fresh file at the original path, because the old file has
                 ' just been moved to the backup.
                 Dim myWriter As New System.IO.StreamWriter(INIPath)
+                myWriter.NewLine = vbCrLf
 
-                Dim encrypt As New Simple3Des("ENCRYPTION_KEY_PLACEHOLDER")
+                Dim encrypt As New Simple3Des("Zxfe32s")
 
                 myWriter.WriteLine("[Server]")
                 myWriter.WriteLine("ListenPort=" & ListenPort)
@@ -192,9 +194,10 @@ Partial Public Class TSRServer
 
                 ' The leading line break leaves a blank line between the two sections.
                 myWriter.WriteLine(vbCrLf & "[Database]")
+                myWriter.WriteLine("UseSQLServer=" & Int(UseSQLServer))
                 myWriter.WriteLine("SQL_Server=" & SQL_Server)
                 myWriter.WriteLine("Catalog=" & Catalog)
-                myWriter.WriteLine("Table=" & TableName)
+                myWriter.WriteLine("TableName=" & TableName)
                 myWriter.WriteLine("UserName=" & Set_User)
                 myWriter.WriteLine("Password=" & Set_Pass)
                 myWriter.WriteLine("Timeout=" & SQLTimeout)

@@ -299,7 +299,7 @@ Partial Public Class TSRServer
                                     Dim Themessagebody As String = ""
                                     Select Case RequestedURI.ToLowerInvariant
                                         Case "counters"
-                                            If Regex.IsMatch(HTTPcommand, "Clear=Clear") Then
+                                            If Regex.IsMatch(HTTPcommand, "Reset=Reset") Then
                                                 Themessagebody = "Clear"
                                             End If
                                         Case "routes"

@@ -229,29 +229,7 @@ Partial Public Class TSRServer
                                     Catch
                                     End Try
 
-                                    Try
-                                        udplistener = New Sockets.UdpClient
-                                        If Environment.OSVersion.Platform = PlatformID.Win32NT Then udplistener.Client.IOControl(CType(SIO_UDP_CONNRESET, IOControlCode), New Byte() {Convert.ToByte(False)}, Nothing)
-                                        udplistener.Client.Bind(New IPEndPoint(IPAddress.Any, ListenPort))
-
-                                        'start UDP listener
-                                        UDPSIPThread = New Threading.Thread(AddressOf SIPUDPListener)
-                                        UDPSIPThread.IsBackground = True
-                                        UDPSIPThread.Start()
-
-                                    Catch ex As Exception
-                                        UpdateGUI("Status_Label", "Unable to initialize UDP thread [" & ListenPort & "]")
-                                        WritetoEventLog("Unable to initialize UDP thread [" & ListenPort & "]", EventLogEntryType.Error)
-                                        If Logging > 0 Then
-                                            LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Unable to initialize UDP thread [" & ListenPort & "]" & vbCrLf)
-                                            If Developer Then
-                                                LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & ex.ToString() & vbCrLf)
-                                            Else
-                                                LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & ex.Message.Replace(vbCrLf, " ") & vbCrLf)
-                                            End If
-                                        End If
-                                        StopSIPThreads = True
-                                    End Try
+                                    StartSIPListener()
 
                                 End If
                             End If
@@ -328,35 +306,7 @@ Partial Public Class TSRServer
                                 Catch
                                 End Try
 
-                                If HTTPServerPassword <> "" Then
-
-                                    Try
-
-                                        HTTPServerRunning = True
-                                        HTTPServer = New TcpListener(IPAddress.Any, HTTPServerPort)
-                                        HTTPServer.Start()
-                                        'start up the http listener
-
-                                        Dim ptemp As HTTPSession = New HTTPSession(HTTPServer)
-
-                                        HTTPServerThread = New Thread(New ThreadStart(AddressOf ptemp.ProcessThread))
-                                        HTTPServerThread.Start()
-                                        WritetoEventLog("Web server started on port " & HTTPServerPort, EventLogEntryType.Information)
-                                        If Logging Then LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server started on port " & HTTPServerPort & vbCrLf)
-
-                                    Catch ex As Exception
-                                        HTTPServerRunning = False
-                                        HTTPServerEnabled = False
-                                        WritetoEventLog("Web server could not be started on port " & HTTPServerPort & "; " & ex.Message, EventLogEntryType.Warning)
-                                        If Logging Then LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server could not be started on port " & HTTPServerPort & "; " & ex.Message & vbCrLf)
-
-                                    End Try
-                                Else
-
-                                    WritetoEventLog("A valid HTTP server interaface password is not specified, disabling HTTP interface", EventLogEntryType.Warning)
-                                    LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - A valid HTTP server interaface password is not specified, disabling HTTP interface." & vbCrLf)
-
-                                End If
+                                StartHTTPServer()
 
                             End If
 

@@ -307,6 +307,7 @@ Partial Public Class TSRServer
                 End If
             End If
             DBWriter = New StreamWriter(DBFile)
+            DBWriter.NewLine = vbCrLf
             If RoutesTable.Rows.Count > 0 Then
                 SortedRows = RoutesTable.Select("", "Prefix DESC")
                 DBWriter.WriteLine("[Routes]")
@@ -391,6 +392,64 @@ Partial Public Class TSRServer
         End Try
     End Sub
 
+    Private Shared Sub StartSIPListener()
+        Try
+            udplistener = New Sockets.UdpClient
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then udplistener.Client.IOControl(CType(SIO_UDP_CONNRESET, IOControlCode), New Byte() {Convert.ToByte(False)}, Nothing)
+            udplistener.Client.Bind(New IPEndPoint(IPAddress.Any, ListenPort))
+
+            'start UDP listener
+            UDPSIPThread = New Threading.Thread(AddressOf SIPUDPListener)
+            UDPSIPThread.IsBackground = True
+            UDPSIPThread.Start()
+
+        Catch ex As Exception
+            UpdateGUI("Status_Label", "Unable to initialize UDP thread [" & ListenPort & "]")
+            WritetoEventLog("Unable to initialize UDP thread [" & ListenPort & "]", EventLogEntryType.Error)
+            If Logging > 0 Then
+                LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Unable to initialize UDP thread [" & ListenPort & "]" & vbCrLf)
+                If Developer Then
+                    LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & ex.ToString() & vbCrLf)
+                Else
+                    LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & ex.Message.Replace(vbCrLf, " ") & vbCrLf)
+                End If
+            End If
+            StopSIPThreads = True
+        End Try
+    End Sub
+
+    Private Shared Sub StartHTTPServer()
+        If HTTPServerPassword <> "" Then
+
+            Try
+
+                HTTPServerRunning = True
+                HTTPServer = New TcpListener(IPAddress.Any, HTTPServerPort)
+                HTTPServer.Start()
+                'start up the http listener
+
+                Dim ptemp As HTTPSession = New HTTPSession(HTTPServer)
+
+                HTTPServerThread = New Thread(New ThreadStart(AddressOf ptemp.ProcessThread))
+                HTTPServerThread.Start()
+                WritetoEventLog("Web server started on port " & HTTPServerPort, EventLogEntryType.Information)
+                If Logging Then LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server started on port " & HTTPServerPort & vbCrLf)
+
+            Catch ex As Exception
+                HTTPServerRunning = False
+                HTTPServerEnabled = False
+                WritetoEventLog("Web server could not be started on port " & HTTPServerPort & "; " & ex.Message, EventLogEntryType.Warning)
+                If Logging Then LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server could not be started on port " & HTTPServerPort & "; " & ex.Message & vbCrLf)
+
+            End Try
+        Else
+
+            WritetoEventLog("A valid HTTP server interaface password is not specified, disabling HTTP interface", EventLogEntryType.Warning)
+            LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - A valid HTTP server interaface password is not specified, disabling HTTP interface." & vbCrLf)
+
+        End If
+    End Sub
+
     Protected Overrides Sub OnStart(ByVal args() As String)
         If Not Directory.Exists(My.Application.Info.DirectoryPath & "\Logs") Then
             Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\Logs")
@@ -408,22 +467,25 @@ Partial Public Class TSRServer
 
         LogSender = New Sockets.UdpClient()
 
-        Try
-            udplistener = New Sockets.UdpClient
-            If Environment.OSVersion.Platform = PlatformID.Win32NT Then udplistener.Client.IOControl(CType(SIO_UDP_CONNRESET, IOControlCode), New Byte() {Convert.ToByte(False)}, Nothing)
-            udplistener.Client.Bind(New IPEndPoint(IPAddress.Any, ListenPort))
+        StartSIPListener()
 
-            UDPSIPThread = New Threading.Thread(AddressOf SIPUDPListener)
-            UDPSIPThread.IsBackground = True
-            UDPSIPThread.Start()
-        Catch ex As Exception
-            UpdateGUI("Status_Label", "Unable to initialize UDP thread [" & ListenPort & "]")
-            WritetoEventLog("Unable to initialize UDP thread [" & ListenPort & "]", EventLogEntryType.Error)
-            If Logging > 0 Then
-                LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Unable to initialize UDP thread [" & ListenPort & "]" & vbCrLf)
-                LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & If(Developer, ex.ToString(), ex.Message.Replace(vbCrLf, " ")) & vbCrLf)
-            End If
-        End Try
+        Dim Resources As New EmbeddedResourceReader
+        ContentTypes("png") = "image/png"
+        ContentTypes("ico") = "image/x-icon"
+        ContentTypes("gif") = "image/gif"
+        ContentTypes("js") = "text/javascript"
+        ContentTypes("css") = "text/css"
+        httpMenuOptions("sendlogin") = Encoding.ASCII.GetBytes(Resources.GetFromResources("TSRServer.Login.html"))
+        httpMenuOptions("delete.png") = Resources.GetBinaryFromResources("TSRServer.delete.png")
+        httpMenuOptions("favicon.ico") = Resources.GetBinaryFromResources(Resource)
+        EventType("Information") = "Info"
+        EventType("Warning") = "Warning"
+        EventType("Error") = "Error"
+        EventType("SuccessAudit") = "Audit"
+        EventType("FailureAudit") = "Failure"
+        TabHeader = Resources.GetFromResources("TSRServer.TabHeader.html")
+        TabFooter = Resources.GetFromResources("TSRServer.TabFooter.html")
+        If HTTPServerEnabled Then StartHTTPServer()
 
         Try
             Dim Counters() As PerformanceCounter = {totalUsedMemoryCnt, ItemsinMemoryCacheCnt, SIPReqRecvdCnt, SIPReqRecvdRateCnt, SIPSuccCnt, MemCacheRepliesCnt, SIPFailCnt}
