@@ -52,6 +52,7 @@ Partial Public Class TSRServer
                 HTTPServerPassword = Crypto.DecryptData(sGetINI(sINIFile, "Server", "HTTPServerPassword", "", False))
                 If HTTPServerPassword = "" Then HTTPServerPassword = "TSRServer"
                 UseSQLServer = sGetINI(sINIFile, "Database", "UseSQLServer", 0, True)
+                EnableDefaultRoute = sGetINI(sINIFile, "Database", "EnableDefaultRoute", 0, True)
                 SQL_Server = sGetINI(sINIFile, "Database", "SQL_Server", "?", False)
                 Catalog = sGetINI(sINIFile, "Database", "Catalog", "TSRDB", False)
                 TableName = sGetINI(sINIFile, "Database", "TableName", "", False)

@@ -195,6 +195,7 @@ Partial Public Class TSRServer
                 ' The leading line break leaves a blank line between the two sections.
                 myWriter.WriteLine(vbCrLf & "[Database]")
                 myWriter.WriteLine("UseSQLServer=" & Int(UseSQLServer))
+                myWriter.WriteLine("EnableDefaultRoute=" & Int(EnableDefaultRoute))
                 myWriter.WriteLine("SQL_Server=" & SQL_Server)
                 myWriter.WriteLine("Catalog=" & Catalog)
                 myWriter.WriteLine("TableName=" & TableName)

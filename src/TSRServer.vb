@@ -463,7 +463,16 @@ Partial Public Class TSRServer
         RoutesTable.Columns.Add("RegEx", GetType(String))
         RoutesTable.Columns.Add("URI", GetType(String))
         RoutesTable.Columns.Add("Len", GetType(Integer))
-        ReadRoutes()
+        If UseSQLServer Then
+            Dim SQLResult As Integer = TestSQLConnection()
+            If SQLResult <> 0 Then
+                Dim SQLMessage As String = "SQL Server connection test failed: " & {"", "the Routes table could not be found", "the connection could not be opened", "SQL error"}(SQLResult) & "."
+                LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - " & SQLMessage & vbCrLf)
+                WritetoEventLog(SQLMessage, EventLogEntryType.Error)
+            End If
+        Else
+            ReadRoutes()
+        End If
 
         LogSender = New Sockets.UdpClient()
 
