@@ -50,6 +50,27 @@ Public Class CacheGuiTimerTests
     End Sub
 
     <Fact>
+    Public Sub AddressChangeRereadsTheInterfaceList()
+        ' A veth pair of the test's own gets a documentation address; the datagram from it goes to 127.0.0.1.
+        Using Service As New ServiceRun()
+            Try
+                For Each Command As String In {"link add tsrv0 type veth peer name tsrv1", "link set tsrv1 up", "link set tsrv0 up", "addr add 198.51.100.7/32 dev tsrv0"}
+                    Process.Start("ip", Command).WaitForExit()
+                Next
+                Thread.Sleep(1500)
+                Using Gui As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Parse("198.51.100.7"), Service.GuiPort))
+                    Dim Data() As Byte = Text.Encoding.UTF8.GetBytes("ClearLog" & vbCrLf & "x")
+                    Gui.Send(Data, Data.Length, "127.0.0.1", Service.SipPort)
+                End Using
+                Thread.Sleep(500)
+                Assert.Equal("", Service.Log())
+            Finally
+                Process.Start("ip", "link del tsrv0").WaitForExit()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TimerMovesTheLogToTheNewDayAfterMidnight()
         Using Service As New ServiceRun("Logging=2", Wrapper:="env FAKETIME_DONT_FAKE_MONOTONIC=1 faketime '2027-01-31 23:59:57' {command}")
             Dim Logs As String = Path.Combine(Service.Folder, "Logs")
