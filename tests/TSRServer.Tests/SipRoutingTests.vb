@@ -36,7 +36,7 @@ Public Class SipRoutingTests
     <Fact>
     Public Sub TechPrefixIsRemovedForLookupAndPutBack()
         Using Service As New ServiceRun("TechPrefixLength=3" & vbLf & "MinNumberLength=4")
-            Assert.Contains("Contact: <sip:777" & "4@long.test>", Service.Invite("7771234"))
+            Assert.Contains("Contact: <sip:7774@long.test>", Service.Invite("7771234"))
             ' Too short to carry a tech prefix: looked up as it is.
             Assert.StartsWith("SIP/2.0 404", Service.Invite("777123"))
         End Using
