@@ -321,6 +321,16 @@ Partial Public Class TSRServer
                                                                     Replace("%5D", "]").
                                                                     Replace("%28", "(").
                                                                     Replace("%29", ")").
+                                                                    Replace("%5C", "\").
+                                                                    Replace("%5c", "\").
+                                                                    Replace("%7B", "{").
+                                                                    Replace("%7b", "{").
+                                                                    Replace("%7D", "}").
+                                                                    Replace("%7d", "}").
+                                                                    Replace("%7C", "|").
+                                                                    Replace("%7c", "|").
+                                                                    Replace("%3F", "?").
+                                                                    Replace("%3f", "?").
                                                                     Replace("%21", "!").
                                                                     Replace("%40", "@")
                                             Else

@@ -72,7 +72,7 @@ Public Class CacheGuiTimerTests
 
     <Fact>
     Public Sub TimerMovesTheLogToTheNewDayAfterMidnight()
-        Using Service As New ServiceRun("Logging=2", Wrapper:="env LD_PRELOAD=/usr/lib/x86_64-linux-gnu/faketime/libfaketime.so.1 FAKETIME='@2027-01-31 23:59:57' FAKETIME_DONT_FAKE_MONOTONIC=1 {command}")
+        Using Service As New ServiceRun("Logging=2", Wrapper:="env LD_PRELOAD=$(echo /usr/lib/*/faketime/libfaketime.so.1) FAKETIME='@2027-01-31 23:59:57' FAKETIME_DONT_FAKE_MONOTONIC=1 {command}")
             Dim Logs As String = Path.Combine(Service.Folder, "Logs")
             Assert.Contains("TSRServer started", File.ReadAllText(Path.Combine(Logs, "TSRServer-20270131.log")))
             Thread.Sleep(5000)

@@ -36,11 +36,11 @@ Public Class WebAdminTests
         Using Service As New ServiceRun()
             Service.Login()
             Assert.StartsWith("SIP/2.0 404", Service.Invite("555512"))
-            ' As a browser encodes ^(.*)$ and sip:$1@new.test.
-            Assert.Contains("Routing table has been updated.", Service.Http("POST", "/Routes", "Prefix=5555&RegEx=%5E%28.*%29%24&URI=sip%3A%241%40new.test&Save=Save"))
+            ' As a browser encodes ^(\d{4}|0)$ and sip:$1@new.test.
+            Assert.Contains("Routing table has been updated.", Service.Http("POST", "/Routes", "Prefix=5555&RegEx=%5E%28%5Cd%7B4%7D%7C0%29%24&URI=sip%3A%241%40new.test&Save=Save"))
             Assert.Contains("Contact: <sip:5555@new.test>", Service.Invite("555512"))
             Service.Stop()
-            Assert.Contains("""5555"",""^(.*)$"",""sip:$1@new.test""" & vbCrLf, File.ReadAllText(Service.DbFile))
+            Assert.Contains("""5555"",""^(\d{4}|0)$"",""sip:$1@new.test""" & vbCrLf, File.ReadAllText(Service.DbFile))
             Service.Start()
             Assert.Contains("Contact: <sip:5555@new.test>", Service.Invite("555512"))
 
