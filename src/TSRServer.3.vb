@@ -182,7 +182,11 @@ Partial Public Class TSRServer
                                     If route IsNot Nothing Then
                                         ReDim fwdaddr(route.Length - 1)
                                         For idx As Integer = 0 To fwdaddr.Length - 1
-                                            fwdaddr(idx) = Regex.Replace(fromuser, route(idx).RegEx, route(idx).URI)
+                                            If route(idx).RegEx <> "" Then
+                                                fwdaddr(idx) = Regex.Replace(fromuser, route(idx).RegEx, route(idx).URI)
+                                            Else
+                                                fwdaddr(idx) = route(idx).URI
+                                            End If
                                         Next
                                     End If
                                 End If
@@ -299,12 +303,15 @@ Partial Public Class TSRServer
                             Else
                                 ' Several Via values on one request line: received= is added to
                                 ' the first value, and every comma becomes a separate "Via:" line.
-                                If hcolon.Split(",").Length > 1 Then
+                                ' Below an earlier Via line they are only added as Via lines.
+                                If hcolon.Split(",").Length > 1 AndAlso origvia <> "" Then
+                                    origvia = origvia & vbCrLf & "Via: " & hcolon.Replace(",", vbCrLf & "Via: ")
+                                ElseIf hcolon.Split(",").Length > 1 Then
                                     hcolon = hcolon.Split(",").GetValue(0).ToString.Trim
                                     origvia = Lines(i).Trim
                                     origvia = origvia.Replace("Via:", "")
                                     If origvia.Split(",").GetValue(0).ToString.ToLowerInvariant.Contains("rport") Then
-                                        origvia = origvia.Replace(origvia.Split(",").GetValue(0).ToString.Trim, origvia.Split(",").GetValue(0).ToString.Replace("rport", "").Trim & "received=" & sender & ";rport=" & senderport).Replace(",", vbCrLf & "Via: ")
+                                        origvia = origvia.Replace(origvia.Split(",").GetValue(0).ToString.Trim, origvia.Split(",").GetValue(0).ToString.Trim.Replace("rport", "received=" & sender & ";rport=" & senderport)).Replace(",", vbCrLf & "Via: ")
                                     Else
                                         origvia = origvia.Replace(origvia.Split(",").GetValue(0).ToString.Trim, origvia.Split(",").GetValue(0).ToString.Trim & ";received=" & sender).Replace(",", vbCrLf & "Via: ")
                                     End If
@@ -604,7 +611,7 @@ Partial Public Class TSRServer
                     newline = "SIP/2.0 483 Too Many Hops" & vbCrLf & "Via: " & origvia & vbCrLf & newline & ridline & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                     contactip = sender
                     contactport = senderport
-                ElseIf newline.Contains(Branch) Then
+                ElseIf Branch <> "" AndAlso newline.Contains(Branch) Then
                     newline = "SIP/2.0 482 Loop Detected" & vbCrLf & "Via: " & origvia & vbCrLf & newline & ridline & "Server: TSRServer/" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                     contactip = sender
                     contactport = senderport
@@ -688,7 +695,7 @@ Partial Public Class TSRServer
 
                 Dim sendmessage As Boolean = True
 
-                If contactip = "127.0.0.1" OrElse contactip.ToLowerInvariant <> "localhost" Then
+                If contactip = "127.0.0.1" OrElse contactip.ToLowerInvariant = "localhost" Then
                     If listenip = "127.0.0.1" AndAlso contactport = ListenPort Then
                         sendmessage = False
                     End If

@@ -63,6 +63,17 @@ Public Class SipRoutingTests
     End Sub
 
     <Fact>
+    Public Sub ViaHeadersComeBackWithReceivedOnTheTopmostOne()
+        Using Service As New ServiceRun()
+            Dim Request As String = ServiceRun.Request("INVITE", "1234")
+            Dim Reply As String = Service.Sip(Request.Replace(";branch=z9hG4bKabcdef", ";rport;branch=z9hG4bKabcdef, SIP/2.0/UDP 192.0.2.1:5060;branch=z9hG4bK222"))
+            Assert.Matches("Via: +SIP/2.0/UDP 127.0.0.1:(\d+);received=127.0.0.1;rport=\1;branch=z9hG4bKabcdef\r\nVia: +SIP/2.0/UDP 192.0.2.1:5060;branch=z9hG4bK222\r\n", Reply)
+            Reply = Service.Sip(Request.Replace("Max-Forwards:", "Via: SIP/2.0/UDP 192.0.2.1:5060;branch=z9hG4bK222, SIP/2.0/UDP 192.0.2.2:5060;branch=z9hG4bK333" & vbCrLf & "Max-Forwards:"))
+            Assert.Matches("Via: SIP/2.0/UDP 127.0.0.1:\d+;branch=z9hG4bKabcdef;received=127.0.0.1\r\nVia: SIP/2.0/UDP 192.0.2.1:5060;branch=z9hG4bK222\r\nVia: +SIP/2.0/UDP 192.0.2.2:5060;branch=z9hG4bK333\r\n", Reply)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LoggingLevelTwoWritesSipMessages()
         Using Service As New ServiceRun("Logging=2")
             Service.Invite("1234")

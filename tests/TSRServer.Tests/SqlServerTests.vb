@@ -41,9 +41,10 @@ Public Class SqlServerTests
     <Fact>
     Public Sub InviteIsRoutedFromTheSqlTable()
         StartServer()
-        Sql("INSERT INTO Routes VALUES ('12', '^(\d+)$', 'sip:$1@short.test'), ('123', '^123(\d)$', 'sip:$1@long.test'), ('default', '^(.*)$', 'sip:$1@default.test')")
+        Sql("INSERT INTO Routes VALUES ('12', '^(\d+)$', 'sip:$1@short.test'), ('123', '^123(\d)$', 'sip:$1@long.test'), ('default', '^(.*)$', 'sip:$1@default.test'), ('77', '', 'sip:plain@plain.test')")
         Using Service As New ServiceRun(RouteLines:="", Database:=Settings())
             Assert.Contains("Contact: <sip:4@long.test>", Service.Invite("12345"))
+            Assert.Contains("Contact: <sip:plain@plain.test>", Service.Invite("7712"))
             Assert.Contains("Contact: <sip:1299@short.test>", Service.Invite("1299"))
             Assert.StartsWith("SIP/2.0 404", Service.Invite("999"))
         End Using
