@@ -37,9 +37,12 @@ Partial Public Class TSRServer
                 End If
 
                 If ENUMLookupEnabled = True AndAlso (Output Is Nothing) Then
-                    ReDim Output(0)
-                    Output(0).URI = ENUMResolver(Number)
-                    Output(0).RegEx = "^.*$"
+                    Dim ENUMRoute As String = ENUMResolver(Number)
+                    If ENUMRoute <> "" AndAlso ENUMRoute <> "Non numeric Id" Then
+                        ReDim Output(0)
+                        Output(0).URI = ENUMRoute
+                        Output(0).RegEx = "^.*$"
+                    End If
                 End If
 
                 If Output Is Nothing Then
@@ -104,9 +107,12 @@ Partial Public Class TSRServer
                         End Using
 
                         If ENUMLookupEnabled = True AndAlso (Output Is Nothing) Then
-                            ReDim Output(0)
-                            Output(0).URI = ENUMResolver(Number)
-                            Output(0).RegEx = "^.*$"
+                            Dim ENUMRoute As String = ENUMResolver(Number)
+                            If ENUMRoute <> "" AndAlso ENUMRoute <> "Non numeric Id" Then
+                                ReDim Output(0)
+                                Output(0).URI = ENUMRoute
+                                Output(0).RegEx = "^.*$"
+                            End If
                         End If
 
                         If (Output Is Nothing) AndAlso (EnableDefaultRoute = True) Then
@@ -172,6 +178,7 @@ Partial Public Class TSRServer
                                 E164Address = E164Address.Replace("+", "").Replace(" ", "").Replace("-", "")
                                 If NonNumericId.Match(E164Address).Success = True Then
                                     Output = "Non numeric Id"
+                                    DNSSOCK.Close()
                                     Return Output
                                 End If
 
@@ -202,7 +209,7 @@ Partial Public Class TSRServer
                                     Dim MyResult As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
                                     If MyResult.Match(textchunk).Success = True Then
                                         DNSSOCK.Close()
-                                        Output = Regex.Replace(ResolveUrl, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
+                                        Output = Regex.Replace("+" & E164Address, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
                                         Return Output
                                     Else
                                         Thread.Sleep(100)
@@ -231,6 +238,7 @@ Partial Public Class TSRServer
                 E164Address = E164Address.Replace("+", "").Replace(" ", "").Replace("-", "")
                 If NonNumericId.Match(E164Address).Success = True Then
                     Output = "Non numeric Id"
+                    DNSSOCK.Close()
                     Return Output
                 End If
 
@@ -261,7 +269,7 @@ Partial Public Class TSRServer
                     Dim MyResult As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
                     If MyResult.Match(textchunk).Success = True Then
                         DNSSOCK.Close()
-                        Output = Regex.Replace(ResolveUrl, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
+                        Output = Regex.Replace("+" & E164Address, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
                         Return Output
                     Else
                         Thread.Sleep(100)

@@ -6,7 +6,7 @@ Public Class EnumTests
 
     ' dnsmasq on 127.0.0.1:53 with one NAPTR record for 4321 and no upstream, and a resolv.conf naming it
     ' that only the service sees.
-    Private Const NaptrRecord As String = "--naptr-record=1.2.3.4.e164.arpa,100,10,U,E2U+sip,!^.*$!sip:info@enum.test!"
+    Private Const NaptrRecord As String = "--naptr-record=1.2.3.4.e164.arpa,100,10,U,E2U+sip,!^[+]4321$!sip:info@enum.test!"
     Private Const Routes As String = """12"",""^(.*)$"",""sip:$1@route.test""" & vbCrLf & """default"",""^(.*)$"",""sip:$1@default.test""" & vbCrLf
 
     Private Shared Function ResolvConf() As String
@@ -32,6 +32,8 @@ Public Class EnumTests
                 Using Service As New ServiceRun("ENUMLookupEnabled=1", Routes, Wrapper:=ResolvConf())
                     Assert.Contains("Contact: <sip:info@enum.test>", Service.Invite("43219"))
                     Assert.Contains("Contact: <sip:1299@route.test>", Service.Invite("1299"))
+                    ' A name is no E.164 number: the default route answers it.
+                    Assert.Contains("Contact: <sip:alic@default.test>", Service.Invite("alice"))
                 End Using
                 SyncLock Queries
                     Assert.Contains("query[NAPTR] 1.2.3.4.e164.arpa from 127.0.0.1", Queries.ToString())
