@@ -80,7 +80,9 @@ Partial Public Class TSRServer
                     Thread.Sleep(10)
                 End While
 
-                writer.Close()
+                SyncLock LogLock
+                    writer.Close()
+                End SyncLock
 
                 ' False overwrites a file of the same name rather than appending.
                 writer = New StreamWriter(LogFile, False)
@@ -170,8 +172,11 @@ Partial Public Class TSRServer
             While Logwriting = True AndAlso Logging <> 0
                 Thread.Sleep(10)
             End While
-            Logwriting = True
-            Writer.WriteLine(Message)
+            ' The lock lets one thread at a time write, and none while the writer is swapped.
+            SyncLock LogLock
+                Logwriting = True
+                Writer.WriteLine(Message)
+            End SyncLock
         Catch
         End Try
         ' Cleared even when the write fails so waiting threads are released.

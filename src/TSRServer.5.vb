@@ -191,7 +191,9 @@ Partial Public Class TSRServer
                                 System.Threading.Thread.Sleep(10)
                             End While
                             ' --------------------------------------
-                            writer.Close()
+                            SyncLock LogLock
+                                writer.Close()
+                            End SyncLock
                             ' --------------------------------------
                             Try
                                 writer = New System.IO.StreamWriter(LogFile, False)
@@ -287,6 +289,7 @@ Partial Public Class TSRServer
             ' ------------------------------------
             Do While HTTPServerRunning
                 ' ------------------------------------
+                myClient = Nothing
                 Try
                     myClient = myHTTPListener.AcceptTcpClient()
                     myClient.Client.NoDelay = True
@@ -304,7 +307,7 @@ Partial Public Class TSRServer
                     If HTTPServerRunning Then
                         WritetoEventLog("Web server terminated prematurely on port " & HTTPServerPort & ", " & e.Message, EventLogEntryType.Warning)
                         If Logging Then LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server terminated prematurely on port " & HTTPServerPort & ", " & e.Message & vbCrLf)
-                        If Not myClient.Client Is Nothing AndAlso myClient.Client.Connected Then
+                        If myClient IsNot Nothing AndAlso Not myClient.Client Is Nothing AndAlso myClient.Client.Connected Then
                             myClient.Client.Close()
                         End If
                     End If

@@ -31,6 +31,7 @@ Partial Public Class TSRServer
     Public Shared DBFile As String = My.Application.Info.DirectoryPath() & Path.DirectorySeparatorChar & "TSRServer.db"
     Public Shared LogFile As String = My.Application.Info.DirectoryPath() & Path.DirectorySeparatorChar & "Logs" & Path.DirectorySeparatorChar & "TSRServer-" & DateTime.Now.Year & If(DateTime.Now.Month < 10, 0, "") & DateTime.Now.Month & If(DateTime.Now.Day < 10, 0, "") & DateTime.Now.Day & ".log"
     Public Shared Logwriting As Boolean = False
+    Private Shared ReadOnly LogLock As New Object
     Public Shared udplistener As Sockets.UdpClient
     Public Shared writer As StreamWriter
     Public Shared AllNetworkInterfaces() As NetworkInterface = NetworkInterface.GetAllNetworkInterfaces()
@@ -293,7 +294,7 @@ Partial Public Class TSRServer
 
     Private Shared Sub CommitDB()
         Dim OldDBFile As String = My.Application.Info.DirectoryPath & "\TSRServer.old.db"
-        Dim DBWriter As StreamWriter
+        Dim DBWriter As StreamWriter = Nothing
         Dim SortedRows As DataRow()
         Dim Row As DataRow
         Try
@@ -311,7 +312,7 @@ Partial Public Class TSRServer
             If RoutesTable.Rows.Count > 0 Then
                 SortedRows = RoutesTable.Select("", "Prefix DESC")
                 DBWriter.WriteLine("[Routes]")
-                For Each Row In RoutesTable.Rows
+                For Each Row In SortedRows
                     DBWriter.WriteLine("""" & Row(0) & """,""" & Row(1) & """,""" & Row(2) & """")
                 Next
                 DBWriter.WriteLine("")
@@ -322,6 +323,8 @@ Partial Public Class TSRServer
             If Logging > 2 Then
                 LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Debug Message (CommitDB): " & ex.Message.Replace(vbCrLf, " ") & vbCrLf)
             End If
+            If DBWriter IsNot Nothing Then DBWriter.Dispose()
+            Throw
         End Try
     End Sub
 
@@ -535,6 +538,7 @@ Partial Public Class TSRServer
             Dim StopSender As New Sockets.UdpClient()
             StopSIPThreads = True
             StopSender.Send(Encoding.ASCII.GetBytes(vbCrLf), 1, "127.0.0.1", ListenPort)
+            StopSender.Close()
             udplistener.Close()
             If PerformanceCounterInitialized Then
                 totalUsedMemoryCnt.RawValue = 0
