@@ -305,7 +305,7 @@ Partial Public Class TSRServer
 
             Dim mObject As New System.Management.ManagementObject(managementPath)
             Dim Result As Object = mObject.GetPropertyValue("StartMode")
-            Dim Str_Result As String = "<option" & If(Result.ToString.Trim <> "Manual" OrElse Result.ToString.Trim <> "Manual", " selected=" & Chr(34) & "selected" & Chr(34), "") & ">Automatic</option>" & vbCrLf & _
+            Dim Str_Result As String = "<option" & If(Result.ToString.Trim <> "Manual" AndAlso Result.ToString.Trim <> "Disabled", " selected=" & Chr(34) & "selected" & Chr(34), "") & ">Automatic</option>" & vbCrLf & _
                                    "<option" & If(Result.ToString.Trim = "Manual", " selected=" & Chr(34) & "selected" & Chr(34), "") & ">Manual</option>" & vbCrLf & _
                                    "<option" & If(Result.ToString.Trim = "Disabled", " selected=" & Chr(34) & "selected" & Chr(34), "") & ">Disabled</option>"
 
@@ -313,8 +313,9 @@ Partial Public Class TSRServer
         End Function
 
         Private Shared Function DisplayEventLog() As String
+            Dim EventList As EventLog = Nothing
             Try
-                Dim EventList As New EventLog("Application")
+                EventList = New EventLog("Application")
                 Dim AppEventDesc As String = ""
                 ' Group 2 is the text between the last "<" that has a character before it and the
                 ' last ">" that has a character after it. For example, "Bad <prefix 44> here"
@@ -341,7 +342,7 @@ Partial Public Class TSRServer
                             ' in it are not read as markup.
                             AppEventDesc = System.Net.WebUtility.HtmlEncode(AppEventDesc)
 
-                            AppEventList = AppEventList & "<tr><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "85" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & Format(EventList.Entries(i).TimeGenerated, "dd.MM.yyyy") & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "85" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & Format(EventList.Entries(i).TimeGenerated, "hh:mm.ss") & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & " width=" & Chr(34) & "55" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & EventType(EventList.Entries(i).EntryType.ToString) & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "455" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & AppEventDesc & "</font></td></tr>"
+                            AppEventList = AppEventList & "<tr><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "85" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & Format(EventList.Entries(i).TimeGenerated, "dd.MM.yyyy") & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "85" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & Format(EventList.Entries(i).TimeGenerated, "HH:mm.ss") & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " align=" & Chr(34) & "center" & Chr(34) & " width=" & Chr(34) & "55" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & EventType(EventList.Entries(i).EntryType.ToString) & "</font></td><td class=" & Chr(34) & "bga" & Chr(34) & " width=" & Chr(34) & "455" & Chr(34) & "><font face=" & Chr(34) & "Arial" & Chr(34) & " size=" & Chr(34) & "2" & Chr(34) & ">" & AppEventDesc & "</font></td></tr>"
                             iCounter += 1
                         End If
                     Next
@@ -362,10 +363,11 @@ Partial Public Class TSRServer
                 Else
                     DisplayEventLog = "There is not any apllication log entry."
                 End If
-            Catch
-                ' Any exception while reading the log yields an empty string, so the page shows no
-                ' table and no message.
-                DisplayEventLog = ""
+            Catch ex As Exception
+                ' A failure while reading the log returns the exception text in place of the table.
+                DisplayEventLog = ex.Message
+            Finally
+                If EventList IsNot Nothing Then EventList.Dispose()
             End Try
         End Function
 

@@ -101,7 +101,7 @@ Partial Public Class TSRServer
                     Mydata = "<table class=""mytable"" width=""100%""><tr><td class=""bgb"" align=""center""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr></table>&nbsp;No matching record found"
                     Message = "There is not any route profile matching filter criteria."
                 End If
-                If Message = "" Then Message = "Routes table could not be found in TSRServer.db"
+                If Message = "" AndAlso RowsFound = 0 Then Message = "Routes table could not be found in TSRServer.db"
 
             Else 'if UseSQLServer
 
@@ -112,10 +112,10 @@ Partial Public Class TSRServer
                         Using command As SqlCommand = connection.CreateCommand
 
                             If Not Selection = "" Then
-                                command.CommandText = "Select TOP 20 * From [%tablename%] where Prefix like @Selection order by Prefix"
+                                command.CommandText = "Select TOP 21 * From [%tablename%] where Prefix like @Selection order by Prefix"
                                 command.Parameters.AddWithValue("@Selection", Selection.Replace("'", "").Replace("%", "") & "%")
                             Else
-                                command.CommandText = "Select TOP 20 * from [%tablename%] order by Prefix"
+                                command.CommandText = "Select TOP 21 * from [%tablename%] order by Prefix"
                             End If
 
                             command.CommandText = command.CommandText.Replace("%tablename%", TableName)
@@ -124,7 +124,7 @@ Partial Public Class TSRServer
                                 Using reader As SqlDataReader = command.ExecuteReader
                                     If reader.HasRows Then
                                         Dim array As Integer = 1
-                                        While reader.Read()
+                                        While array <= 20 AndAlso reader.Read()
                                             Dim hit As Boolean = False
                                             Mystring = ""
                                             Mystring = Trim(If(reader(0) Is DBNull.Value OrElse reader(0) Is Nothing, "", reader(0)))
@@ -145,7 +145,7 @@ Partial Public Class TSRServer
                                                      "</tr>"
                                             array += 1
                                         End While
-                                        If array > 19 Then
+                                        If array > 20 AndAlso reader.Read() Then
                                             Message = "There are more than 20 records matching your criteria, be more specific."
                                         End If
                                     End If

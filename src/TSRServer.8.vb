@@ -162,7 +162,7 @@ Partial Public Class TSRServer
                                     HTTPServerPort = form.Item("httpserverport")
                                     Int16.TryParse(ListenPort, NumberStyles.Integer, Nothing, oldStartupMode)
                                 Catch
-                                    HTTPServerPort = oldStartupMode
+                                    HTTPServerPort = oldHTTPPort
                                 End Try
 
                                 If HTTPServerPort <= 0 Then
@@ -340,6 +340,7 @@ Partial Public Class TSRServer
                                 Dim elog As New EventLog
                                 elog.Log = "Application"
                                 elog.Clear()
+                                elog.Dispose()
 
                             Catch
                             End Try
