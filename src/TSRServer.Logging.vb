@@ -223,10 +223,9 @@ Partial Public Class TSRServer
     End Function
 
     Private Shared Function getMd5Hash(ByVal input() As Byte) As Byte()
-        Dim sPass As MiMD5 = New MiMD5()
-        sPass.ValueAsByte = input
-        getMd5Hash = sPass.FingerPrint
-        sPass = Nothing
+        Using Hasher As MD5 = MD5.Create()
+            Return Hasher.ComputeHash(input)
+        End Using
     End Function
 
 #Region "Listeners"

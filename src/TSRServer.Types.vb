@@ -42,18 +42,6 @@ Partial Public Class TSRServer
         End Function
     End Class
 
-    Public Class MiMD5
-        Public ValueAsByte As Byte()
-
-        Public ReadOnly Property FingerPrint As Byte()
-            Get
-                Using Hasher As MD5 = MD5.Create()
-                    Return Hasher.ComputeHash(ValueAsByte)
-                End Using
-            End Get
-        End Property
-    End Class
-
     Public Structure RouteEntry
         Public RegEx As String
         Public URI As String
