@@ -217,7 +217,7 @@ Partial Public Class TSRServer
         End Try
     End Function
 
-    Private Shared Function GeneratehashII(ByVal Source As Byte()) As String
+    Private Shared Function Generatehash(ByVal Source As Byte()) As String
         ' BitConverter gives "AB-CD-..."; this turns it into "abcd...".
         Return BitConverter.ToString(getMd5Hash(Source)).Replace("-", "").ToLower()
     End Function

@@ -398,7 +398,7 @@ Partial Public Class TSRServer
                                                     "Date: " & Date.Now.ToUniversalTime.ToString("R", MyCultureInfo) & vbCrLf & _
                                                     "Content-Length: " & htmlResponse.Length & vbCrLf & _
                                                     "Content-Type: " & getContentType(httpRequest) & vbCrLf & _
-                                        If(httpRequest <> "SendLogin", "", "Set-Cookie: LogID=" & GeneratehashII(System.Text.Encoding.ASCII.GetBytes(Date.Now.ToLongDateString & MyHTTPclient.Client.RemoteEndPoint.ToString.Split(":").GetValue(0).ToString)) & vbCrLf) & _
+                                        If(httpRequest <> "SendLogin", "", "Set-Cookie: LogID=" & Generatehash(System.Text.Encoding.ASCII.GetBytes(Date.Now.ToLongDateString & MyHTTPclient.Client.RemoteEndPoint.ToString.Split(":").GetValue(0).ToString)) & vbCrLf) & _
                         "Expires: " & If(contentType.Contains("html") = False, Date.Now.AddMinutes(3).ToString("r", MyCultureInfo), "-1") & vbCrLf & vbCrLf
                     'End Segment 1200
 
