@@ -27,13 +27,7 @@ Partial Public Class TSRServer
 
                 End If
 
-
-                        'End Segment 1100
-
                 Try
-                    'Start Segment 1200
-
-
                     If httpRequest.ToLowerInvariant.EndsWith(".js") OrElse httpRequest.ToLowerInvariant.EndsWith(".gif") OrElse httpRequest.ToLowerInvariant.EndsWith(".png") Or httpRequest.ToLowerInvariant.EndsWith(".ico") OrElse httpRequest.ToLowerInvariant.EndsWith(".css") OrElse httpRequest = "SendLogin" Then
                         htmlResponse = httpMenuOptions(httpRequest.ToLowerInvariant)
 
@@ -400,9 +394,6 @@ Partial Public Class TSRServer
                                                     "Content-Type: " & getContentType(httpRequest) & vbCrLf & _
                                         If(httpRequest <> "SendLogin", "", "Set-Cookie: LogID=" & Generatehash(System.Text.Encoding.ASCII.GetBytes(Date.Now.ToLongDateString & MyHTTPclient.Client.RemoteEndPoint.ToString.Split(":").GetValue(0).ToString)) & vbCrLf) & _
                         "Expires: " & If(contentType.Contains("html") = False, Date.Now.AddMinutes(3).ToString("r", MyCultureInfo), "-1") & vbCrLf & vbCrLf
-                    'End Segment 1200
-
-                    'Start Segment 1300
 
                     'transmit HTTP response
                     If MyHTTPclient.Client.Connected Then
