@@ -13,16 +13,16 @@ Partial Public Class TSRServer
         Dim HeaderMatching As Regex = New Regex(":")
         Dim contactip As String = sender
         Dim contactport As String = senderport
-        Dim Number As String = ""
+        Dim StartLine As String = ""
         Dim Method As String = ""
         Dim status As Integer = 0
         Dim reply As Boolean = False
         Dim ruri As String = ""
         Dim rurihost As String = ""
-        Dim NewTransport As String = ""
+        Dim routeuri As String = ""
         Dim fromaddr As String = ""
         Dim toaddr As String = ""
-        Dim SIPNumberMatching As Regex = New Regex("(.+[UDP|TCP]\s+)([a-z|A-Z|0-9|:|\.|\-\\]+).*(;|$)", RegexOptions.IgnoreCase)
+        Dim SIPViaMatching As Regex = New Regex("(.+[UDP|TCP]\s+)([a-z|A-Z|0-9|:|\.|\-\\]+).*(;|$)", RegexOptions.IgnoreCase)
         Dim SIPBranchMatching As Regex = New Regex("(;).*(branch.[^;]+)(;|$)", RegexOptions.IgnoreCase)
         Dim SIPReceivedMatching As Regex = New Regex("(received=)([0-9|\.]*)(\s|,|;|$)", RegexOptions.IgnoreCase)
         Dim SIPrportMatching As Regex = New Regex("(.+)(;rport=)(\d+)(\s|,|;|$)", RegexOptions.IgnoreCase)
@@ -32,29 +32,27 @@ Partial Public Class TSRServer
         Dim SIPRouteMatching As Regex = New Regex("(<)(.+)(>)")
         Dim SIPRuriMatching2 As Regex = New Regex("(^|\s)(...:.+@|...:)([a-z|A-Z|0-9|\.|\-]+[:|0-9]*)(;|$)")
         Dim SIPResMatching As Regex = New Regex("(res=)(\d+)(;|$)", RegexOptions.IgnoreCase)
-        Dim Lookup As Regex = New Regex("[a-z]", RegexOptions.IgnoreCase)
+        Dim HasLetters As Regex = New Regex("[a-z]", RegexOptions.IgnoreCase)
         Dim TransportMatching As Regex = New Regex(".transport.*=.*tc.", RegexOptions.IgnoreCase)
         Dim SIPtoTagMatching As Regex = New Regex("(.)tag.*=.*(.+)($)")
         Dim totag As String = ""
-        Dim Theader As String = ""
-        Dim transporttmp As String = "UDP"
+        Dim replyheaders As String = ""
+        Dim contacttransport As String = "UDP"
         Dim routeset As Boolean = False
-        Dim reinvite As Boolean = False
-        Dim Lcallid As String = ""
+        Dim routetaken As Boolean = False
+        Dim callid As String = ""
         Dim Cseq As String = ""
         Dim Contact As String = ""
         Dim Branch As String = ""
         Dim listport As Integer = -1
-        Dim conlength As String = ""
         Dim expval As Integer = 3600
         Dim maxforw As Integer = 70
-        Dim loopfound As Boolean = False
+        Dim handled As Boolean = False
         Dim messageout As SendPacket = Nothing
-        Dim okpresent As Boolean = False
+        Dim ownviapresent As Boolean = False
         Dim fwdaddr() As String = Nothing
-        Dim fromuser As String = ""
-        Dim rw As String = ""
-        Dim sippingpacket As SendPacket = Nothing
+        Dim dialednumber As String = ""
+        Dim cleanline As String = ""
 
         ' Fixes this thread's culture, so the ":" time separator in log stamps and number-to-text
         ' conversions do not depend on the machine locale. The setting stays on the thread after
@@ -63,30 +61,29 @@ Partial Public Class TSRServer
         messageout.message = ""
 
         ' Anything with four lines or fewer, or with no "SIP" in its first line, returns
-        ' sippingpacket, which this function never assigns.
+        ' Nothing: a SendPacket with no message.
         If Lines.Length > 4 AndAlso Lines(0).Contains("SIP") Then
-            Dim statusline As String = Lines(0)
-            If statusline.Split(" ").Length > 1 Then
+            If Lines(0).Split(" ").Length > 1 Then
                 ' Removes ";transport=" plus three characters (udp/tcp) and the angle brackets
                 ' from the start line before it is split on spaces.
-                Number = Regex.Replace(CleanString(Lines(0).Trim), ";transport=...", "", RegexOptions.IgnoreCase).Replace(">", "").Replace("<", "")
-                If Number.Split(" ").GetValue(0).ToString.Contains("SIP/") Then
+                StartLine = Regex.Replace(CleanString(Lines(0).Trim), ";transport=...", "", RegexOptions.IgnoreCase).Replace(">", "").Replace("<", "")
+                If StartLine.Split(" ").GetValue(0).ToString.Contains("SIP/") Then
                     ' A response start line begins with "SIP/"; the second word is the status, for
                     ' example "SIP/2.0 180 Ringing" gives 180.
-                    status = Int(Trim(Number.Split(" ").GetValue(1).ToString))
+                    status = Int(Trim(StartLine.Split(" ").GetValue(1).ToString))
                     reply = (status <> 0)
                 Else
-                    If Number.ToLower.Contains("user=") Then
-                        Number = Regex.Replace(Number, ";user=phone", "", RegexOptions.IgnoreCase)
+                    If StartLine.ToLower.Contains("user=") Then
+                        StartLine = Regex.Replace(StartLine, ";user=phone", "", RegexOptions.IgnoreCase)
                     End If
                     ' Removes ":ListenPort" when the request URI points at this server's own
                     ' address, so the host compares and routes without a port. Replace removes
                     ' every occurrence in the line.
-                    If Number.Contains(listenip & ":" & ListenPort & " ") Then
-                        Number = Number.Replace(":" & ListenPort, "")
+                    If StartLine.Contains(listenip & ":" & ListenPort & " ") Then
+                        StartLine = StartLine.Replace(":" & ListenPort, "")
                     End If
-                    Method = Number.Split(" ").GetValue(0)
-                    ruri = Regex.Replace(Number.Split(" ").GetValue(1).ToString.Trim, "@+", "@")
+                    Method = StartLine.Split(" ").GetValue(0)
+                    ruri = Regex.Replace(StartLine.Split(" ").GetValue(1).ToString.Trim, "@+", "@")
                     ' RightToLeft makes group 3 the last host[:port] in the URI. "Failed" is a
                     ' marker value that later produces a 416 reply.
                     If SIPRuriMatching.Match(ruri).Success Then
@@ -97,37 +94,37 @@ Partial Public Class TSRServer
                     End If
 
                     If Method = "INVITE" Then
-                        Dim tmpprefix As String = ""
-                        ' Example: "sip:00123@host" gives ruriuser {"sip", "00123"}, and fromuser
+                        Dim techprefix As String = ""
+                        ' Example: "sip:00123@host" gives ruriuser {"sip", "00123"}, and dialednumber
                         ' becomes "123".
                         Dim ruriuser() As String = ruri.Split("@").GetValue(0).ToString.Split(":")
                         If ruriuser.Length > 1 Then
-                            fromuser = ruriuser(1).TrimStart("0")
+                            dialednumber = ruriuser(1).TrimStart("0")
                         End If
                         ' The tech prefix is removed only when the number has at least
                         ' MinNumberLength digits beyond the prefix. Example: with TechPrefixLength
-                        ' 3 and MinNumberLength 6, "999012345" gives tmpprefix "999" and fromuser
+                        ' 3 and MinNumberLength 6, "999012345" gives techprefix "999" and dialednumber
                         ' "12345".
                         If TechPrefixLength > 0 Then
-                            If fromuser.Length > TechPrefixLength Then
-                                If fromuser.Length >= MinNumberLength + TechPrefixLength Then
-                                    tmpprefix = fromuser.Substring(0, TechPrefixLength)
-                                    fromuser = fromuser.Substring(TechPrefixLength, fromuser.Length - TechPrefixLength).TrimStart("0")
+                            If dialednumber.Length > TechPrefixLength Then
+                                If dialednumber.Length >= MinNumberLength + TechPrefixLength Then
+                                    techprefix = dialednumber.Substring(0, TechPrefixLength)
+                                    dialednumber = dialednumber.Substring(TechPrefixLength, dialednumber.Length - TechPrefixLength).TrimStart("0")
                                 End If
                             End If
                         End If
                         ' The lookup key is cut to 4 digits in this edition. The cache and the
                         ' route lookup both use that shortened key.
-                        If Freeware AndAlso Method = "INVITE" AndAlso fromuser.Length > 4 Then
-                            fromuser = fromuser.Substring(0, 4)
-                            LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Freeware edition allows maximum 4 digits length matching, Route lookup will be done for " & fromuser & "." & vbCrLf)
+                        If Freeware AndAlso Method = "INVITE" AndAlso dialednumber.Length > 4 Then
+                            dialednumber = dialednumber.Substring(0, 4)
+                            LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Freeware edition allows maximum 4 digits length matching, Route lookup will be done for " & dialednumber & "." & vbCrLf)
                         End If
 
                         If reply = False AndAlso ruri <> "Failed" AndAlso Method <> "ACK" Then
                             ' A start line without "@" has no user part, so the request is sent
                             ' straight to the URI host (port 5060 by default) and no route lookup
                             ' is done.
-                            If Not (Number.Contains("@")) AndAlso Not (Number.ToLowerInvariant.Contains("@" & listenip)) Then
+                            If Not (StartLine.Contains("@")) AndAlso Not (StartLine.ToLowerInvariant.Contains("@" & listenip)) Then
                                 ruri = rurihost
                                 If ruri.Contains(":") Then
                                     contactip = ruri.Split(":").GetValue(0)
@@ -140,8 +137,8 @@ Partial Public Class TSRServer
                             Else
                                 Dim route() As RouteEntry = Nothing
                                 If UseMemoryCache Then
-                                    If MemoryCache.ContainsKey(fromuser) Then
-                                        route = MemoryCache(fromuser)
+                                    If MemoryCache.ContainsKey(dialednumber) Then
+                                        route = MemoryCache(dialednumber)
                                         ReDim fwdaddr(route.Length - 1)
                                         For idx As Integer = 0 To fwdaddr.Length - 1
                                             ' An entry with a RegEx rewrites the number, with URI
@@ -149,41 +146,41 @@ Partial Public Class TSRServer
                                             ' with URI "sip:$1@gw" turns 12345 into
                                             ' "sip:12345@gw".
                                             If route(idx).RegEx <> "" Then
-                                                fwdaddr(idx) = Regex.Replace(fromuser, route(idx).RegEx, route(idx).URI)
+                                                fwdaddr(idx) = Regex.Replace(dialednumber, route(idx).RegEx, route(idx).URI)
                                             Else
                                                 fwdaddr(idx) = route(idx).URI
                                             End If
                                         Next
                                         MemCacheRepliesCnt.Increment()
                                     Else
-                                        route = RouteLookup(fromuser)
+                                        route = RouteLookup(dialednumber)
                                         ' When RouteLookup returns Nothing, nothing is cached, so
                                         ' every later call with this number repeats the lookup.
                                         If route IsNot Nothing Then
                                             ReDim fwdaddr(route.Length - 1)
                                             For idx As Integer = 0 To fwdaddr.Length - 1
                                                 If route(idx).RegEx <> "" Then
-                                                    fwdaddr(idx) = Regex.Replace(fromuser, route(idx).RegEx, route(idx).URI)
+                                                    fwdaddr(idx) = Regex.Replace(dialednumber, route(idx).RegEx, route(idx).URI)
                                                 Else
                                                     fwdaddr(idx) = route(idx).URI
                                                 End If
                                             Next
                                             ' An existing key is overwritten instead of added, so
                                             ' the same number is never inserted twice.
-                                            If MemoryCache.ContainsKey(fromuser) Then
-                                                MemoryCache(fromuser) = route
+                                            If MemoryCache.ContainsKey(dialednumber) Then
+                                                MemoryCache(dialednumber) = route
                                             Else
-                                                MemoryCache.Add(fromuser, route)
+                                                MemoryCache.Add(dialednumber, route)
                                             End If
                                         End If
                                     End If
                                 Else
-                                    route = RouteLookup(fromuser)
+                                    route = RouteLookup(dialednumber)
                                     If route IsNot Nothing Then
                                         ReDim fwdaddr(route.Length - 1)
                                         For idx As Integer = 0 To fwdaddr.Length - 1
                                             If route(idx).RegEx <> "" Then
-                                                fwdaddr(idx) = Regex.Replace(fromuser, route(idx).RegEx, route(idx).URI)
+                                                fwdaddr(idx) = Regex.Replace(dialednumber, route(idx).RegEx, route(idx).URI)
                                             Else
                                                 fwdaddr(idx) = route(idx).URI
                                             End If
@@ -192,19 +189,19 @@ Partial Public Class TSRServer
                                 End If
                             End If
                             ruri = ""
-                            ' loopfound marks that this server answers the request itself. It
+                            ' handled marks that this server answers the request itself. It
                             ' enables the 302/404 replies below and the return of a message.
-                            loopfound = True
+                            handled = True
                         End If
                         ' The removed tech prefix is put back on every target. Example with "999":
                         ' "sip:12345@gw" becomes "sip:99912345@gw", and "12345" becomes
                         ' "99912345".
-                        If tmpprefix <> "" AndAlso Not fwdaddr Is Nothing Then
+                        If techprefix <> "" AndAlso Not fwdaddr Is Nothing Then
                             For idx As Integer = 0 To fwdaddr.Length - 1
                                 If fwdaddr(idx).Contains("@") Then
-                                    fwdaddr(idx) = fwdaddr(idx).Replace("sip:", "sip:" & tmpprefix)
+                                    fwdaddr(idx) = fwdaddr(idx).Replace("sip:", "sip:" & techprefix)
                                 Else
-                                    fwdaddr(idx) = tmpprefix & fwdaddr(idx)
+                                    fwdaddr(idx) = techprefix & fwdaddr(idx)
                                 End If
                             Next
                         End If
@@ -215,11 +212,11 @@ Partial Public Class TSRServer
                 Dim i As Integer
                 Dim bodyline As Integer
 
-                Dim newline As String = ""
-                Dim hline As String = ""
-                Dim hcolon As String = ""
+                Dim messagetext As String = ""
+                Dim headername As String = ""
+                Dim headervalue As String = ""
                 Dim origvia As String = ""
-                Dim ridline As String = ""
+                Dim recordroute As String = ""
 
                 Dim useragentstring As String = ""
 
@@ -228,37 +225,37 @@ Partial Public Class TSRServer
                 ' blank line before the body, and i keeps that index for the body copy further
                 ' down.
                 For i = 1 To Lines.Length - 2
-                    rw = CleanString(Lines(i).Trim)
+                    cleanline = CleanString(Lines(i).Trim)
                     If Lines(i).Length < 3 Then Exit For
                     ' Splits at the first colon only, so values such as "sip:host:5060" stay whole
-                    ' in hcolon.
-                    hline = HeaderMatching.Split(rw, 2).GetValue(0).ToString.Trim
-                    If HeaderMatching.Split(rw, 2).Length > 1 Then
-                        hcolon = HeaderMatching.Split(rw, 2).GetValue(1).ToString.Trim
+                    ' in headervalue.
+                    headername = HeaderMatching.Split(cleanline, 2).GetValue(0).ToString.Trim
+                    If HeaderMatching.Split(cleanline, 2).Length > 1 Then
+                        headervalue = HeaderMatching.Split(cleanline, 2).GetValue(1).ToString.Trim
                     Else
-                        hcolon = ""
+                        headervalue = ""
                     End If
                     ' A header with an empty name or value is dropped from every rebuilt header
                     ' block.
-                    If hline <> "" AndAlso hcolon <> "" Then
-                        If hline.ToLowerInvariant = "via" OrElse hline.ToLowerInvariant = "v" Then
+                    If headername <> "" AndAlso headervalue <> "" Then
+                        If headername.ToLowerInvariant = "via" OrElse headername.ToLowerInvariant = "v" Then
                             If reply Then
-                                If hcolon.Split(",").Length > 1 Then
-                                    If hcolon.Contains(listenip & ":" & ListenPort) = True Then
-                                        okpresent = True
+                                If headervalue.Split(",").Length > 1 Then
+                                    If headervalue.Contains(listenip & ":" & ListenPort) = True Then
+                                        ownviapresent = True
                                     End If
-                                    origvia = hcolon.Replace(hcolon.Split(",").GetValue(0).ToString & ",", "").Trim.Replace(",", vbCrLf & "Via: ")
-                                    hcolon = hcolon.Split(",").GetValue(1).ToString.Trim
+                                    origvia = headervalue.Replace(headervalue.Split(",").GetValue(0).ToString & ",", "").Trim.Replace(",", vbCrLf & "Via: ")
+                                    headervalue = headervalue.Split(",").GetValue(1).ToString.Trim
                                 Else
-                                    If hcolon.Contains(listenip & ":" & ListenPort) = False Then
+                                    If headervalue.Contains(listenip & ":" & ListenPort) = False Then
                                         If origvia = "" Then
-                                            origvia = hcolon
+                                            origvia = headervalue
                                         Else
-                                            origvia = origvia & vbCrLf & "Via: " & hcolon
+                                            origvia = origvia & vbCrLf & "Via: " & headervalue
                                         End If
                                     Else
-                                        If hcolon.Contains(listenip & ":" & ListenPort) Then
-                                            okpresent = True
+                                        If headervalue.Contains(listenip & ":" & ListenPort) Then
+                                            ownviapresent = True
                                         End If
                                     End If
                                 End If
@@ -266,34 +263,34 @@ Partial Public Class TSRServer
                                 ' server. Its sent-by address is overridden by received= and its
                                 ' port by rport=. Setting routeset stops later Via lines from
                                 ' changing it.
-                                If SIPNumberMatching.Match(hcolon).Success = True AndAlso routeset = False Then
-                                    If hcolon.Contains(listenip & ":" & ListenPort) = False Then
-                                        If SIPNumberMatching.Match(hcolon).Groups(2).ToString.Contains(":") Then
-                                            contactip = SIPNumberMatching.Match(hcolon).Groups(2).ToString.Split(":").GetValue(0).ToString.Trim
-                                            contactport = SIPNumberMatching.Match(hcolon).Groups(2).ToString.Split(":").GetValue(1).ToString.Trim
+                                If SIPViaMatching.Match(headervalue).Success = True AndAlso routeset = False Then
+                                    If headervalue.Contains(listenip & ":" & ListenPort) = False Then
+                                        If SIPViaMatching.Match(headervalue).Groups(2).ToString.Contains(":") Then
+                                            contactip = SIPViaMatching.Match(headervalue).Groups(2).ToString.Split(":").GetValue(0).ToString.Trim
+                                            contactport = SIPViaMatching.Match(headervalue).Groups(2).ToString.Split(":").GetValue(1).ToString.Trim
                                         Else
-                                            contactip = SIPNumberMatching.Match(hcolon).Groups(2).ToString.Trim
+                                            contactip = SIPViaMatching.Match(headervalue).Groups(2).ToString.Trim
                                             contactport = 5060
                                         End If
-                                        If SIPReceivedMatching.Match(hcolon).Success = True Then
-                                            If contactip <> SIPReceivedMatching.Match(hcolon).Groups(2).ToString.Trim Then
-                                                contactip = SIPReceivedMatching.Match(hcolon).Groups(2).ToString.Trim
+                                        If SIPReceivedMatching.Match(headervalue).Success = True Then
+                                            If contactip <> SIPReceivedMatching.Match(headervalue).Groups(2).ToString.Trim Then
+                                                contactip = SIPReceivedMatching.Match(headervalue).Groups(2).ToString.Trim
                                             End If
                                         End If
-                                        If hcolon.ToLowerInvariant.Contains("rport") = True Then
-                                            contactport = SIPrportMatching.Match(hcolon).Groups(3).ToString.Trim
+                                        If headervalue.ToLowerInvariant.Contains("rport") = True Then
+                                            contactport = SIPrportMatching.Match(headervalue).Groups(3).ToString.Trim
                                         End If
-                                        If Branch = "" AndAlso hcolon.ToLowerInvariant.Contains("branch") Then
+                                        If Branch = "" AndAlso headervalue.ToLowerInvariant.Contains("branch") Then
                                             ' The incoming branch, with the z9hG4bK magic cookie
                                             ' removed, is the input to GenerateBranch. Only the
                                             ' first Via that has a branch is used.
-                                            Branch = GenerateBranch(SIPBranchMatching.Match(hcolon).Groups(2).ToString.Replace("branch=z9hG4bK", "").Trim)
-                                        ElseIf Branch = "" AndAlso hcolon.ToLowerInvariant.Contains("branch") = False Then
+                                            Branch = GenerateBranch(SIPBranchMatching.Match(headervalue).Groups(2).ToString.Replace("branch=z9hG4bK", "").Trim)
+                                        ElseIf Branch = "" AndAlso headervalue.ToLowerInvariant.Contains("branch") = False Then
                                             Branch = GenerateBranch("")
                                         End If
                                         routeset = True
-                                        loopfound = True
-                                        If SIPNumberMatching.Match(hcolon).Groups(1).ToString.Contains("UDP") Then
+                                        handled = True
+                                        If SIPViaMatching.Match(headervalue).Groups(1).ToString.Contains("UDP") Then
                                             transport = "UDP"
                                         Else
                                             transport = "TCP"
@@ -304,10 +301,10 @@ Partial Public Class TSRServer
                                 ' Several Via values on one request line: received= is added to
                                 ' the first value, and every comma becomes a separate "Via:" line.
                                 ' Below an earlier Via line they are only added as Via lines.
-                                If hcolon.Split(",").Length > 1 AndAlso origvia <> "" Then
-                                    origvia = origvia & vbCrLf & "Via: " & hcolon.Replace(",", vbCrLf & "Via: ")
-                                ElseIf hcolon.Split(",").Length > 1 Then
-                                    hcolon = hcolon.Split(",").GetValue(0).ToString.Trim
+                                If headervalue.Split(",").Length > 1 AndAlso origvia <> "" Then
+                                    origvia = origvia & vbCrLf & "Via: " & headervalue.Replace(",", vbCrLf & "Via: ")
+                                ElseIf headervalue.Split(",").Length > 1 Then
+                                    headervalue = headervalue.Split(",").GetValue(0).ToString.Trim
                                     origvia = Lines(i).Trim
                                     origvia = origvia.Replace("Via:", "")
                                     If origvia.Split(",").GetValue(0).ToString.ToLowerInvariant.Contains("rport") Then
@@ -317,17 +314,17 @@ Partial Public Class TSRServer
                                     End If
                                 Else
                                     If origvia = "" Then
-                                        If hcolon.ToLowerInvariant.Contains("rport") = True Then
-                                            origvia = hcolon.Replace("rport", "received=" & sender & ";rport=" & senderport)
+                                        If headervalue.ToLowerInvariant.Contains("rport") = True Then
+                                            origvia = headervalue.Replace("rport", "received=" & sender & ";rport=" & senderport)
                                         Else
-                                            If hcolon.Contains(";received=" & sender) = False Then
-                                                origvia = hcolon & ";received=" & sender
+                                            If headervalue.Contains(";received=" & sender) = False Then
+                                                origvia = headervalue & ";received=" & sender
                                             Else
-                                                origvia = hcolon
+                                                origvia = headervalue
                                             End If
                                         End If
                                     Else
-                                        origvia = origvia & vbCrLf & "Via: " & hcolon
+                                        origvia = origvia & vbCrLf & "Via: " & headervalue
                                     End If
                                 End If
 
@@ -335,81 +332,80 @@ Partial Public Class TSRServer
                                 ' if it has no port. contactip stays as the sender unless a Route
                                 ' header changes it.
                                 If routeset = False Then
-                                    If hcolon.Contains(":") AndAlso SIPNumberMatching.Match(hcolon).Success Then
-                                        contactport = SIPNumberMatching.Match(hcolon).Groups(2).ToString.Split(":").GetValue(1).ToString.Trim
+                                    If headervalue.Contains(":") AndAlso SIPViaMatching.Match(headervalue).Success Then
+                                        contactport = SIPViaMatching.Match(headervalue).Groups(2).ToString.Split(":").GetValue(1).ToString.Trim
                                     Else
                                         contactport = 5060
                                     End If
                                     routeset = True
                                 End If
 
-                                If Branch = "" AndAlso hcolon.ToLowerInvariant.Contains("branch") Then
-                                    Branch = GenerateBranch(SIPBranchMatching.Match(hcolon).Groups(2).ToString.Replace("branch=z9hG4bK", "").Trim)
-                                ElseIf Branch = "" AndAlso hcolon.ToLowerInvariant.Contains("branch") = False Then
+                                If Branch = "" AndAlso headervalue.ToLowerInvariant.Contains("branch") Then
+                                    Branch = GenerateBranch(SIPBranchMatching.Match(headervalue).Groups(2).ToString.Replace("branch=z9hG4bK", "").Trim)
+                                ElseIf Branch = "" AndAlso headervalue.ToLowerInvariant.Contains("branch") = False Then
                                     Branch = GenerateBranch("")
                                 End If
                             End If
-                        ElseIf hline.ToLowerInvariant = "to" OrElse hline.ToLowerInvariant = "t" Then
-                            If SIPToFromTagMatch.Match(hcolon).Success = True Then
-                                toaddr = SIPToFromTagMatch.Match(hcolon).Groups(2).Value.ToLowerInvariant.Replace(":" & ListenPort, "")
+                        ElseIf headername.ToLowerInvariant = "to" OrElse headername.ToLowerInvariant = "t" Then
+                            If SIPToFromTagMatch.Match(headervalue).Success = True Then
+                                toaddr = SIPToFromTagMatch.Match(headervalue).Groups(2).Value.ToLowerInvariant.Replace(":" & ListenPort, "")
                             End If
-                            If Not SIPtoTagMatching.Match(hcolon).Success Then
+                            If Not SIPtoTagMatching.Match(headervalue).Success Then
                                 ' Substring(0, 8) throws if Generatehash returns fewer than 8
                                 ' characters.
-                                totag = Generatehash(hcolon).Substring(0, 8)
+                                totag = Generatehash(headervalue).Substring(0, 8)
                             End If
                             If ContainsIP(toaddr, sender) = True Then
                                 toaddr = toaddr.Replace(sender, listenip)
                             End If
-                            Theader = Theader & rw & vbCrLf
-                        ElseIf hline.ToLowerInvariant = "from" OrElse hline.ToLowerInvariant = "f" Then
-                            Dim SIPFromToMatch As Match = SIPToFromTagMatch.Match(hcolon)
+                            replyheaders = replyheaders & cleanline & vbCrLf
+                        ElseIf headername.ToLowerInvariant = "from" OrElse headername.ToLowerInvariant = "f" Then
+                            Dim SIPFromToMatch As Match = SIPToFromTagMatch.Match(headervalue)
                             If SIPFromToMatch.Success = True Then
                                 fromaddr = SIPFromToMatch.Groups(2).Value.ToLowerInvariant.Replace(":" & ListenPort, "")
                             End If
-                            newline = newline & rw & vbCrLf
-                            Theader = Theader & rw & vbCrLf
-                        ElseIf hline.ToLowerInvariant = "max-forwards" Then
-                            Dim mf As String = hcolon
+                            messagetext = messagetext & cleanline & vbCrLf
+                            replyheaders = replyheaders & cleanline & vbCrLf
+                        ElseIf headername.ToLowerInvariant = "max-forwards" Then
                             ' Short.TryParse writes 0 when the value is not a number or is above
                             ' 32767. That 0 then leads to the 483 reply below, except for OPTIONS.
-                            Short.TryParse(mf, NumberStyles.Integer, Nothing, maxforw)
+                            Short.TryParse(headervalue, NumberStyles.Integer, Nothing, maxforw)
                             If maxforw < 0 Then maxforw = 0
                             If maxforw > 255 Then maxforw = 254
                             ' The value is only lowered when a Via line came before this header
                             ' and set routeset. Example: "Max-Forwards: 70" becomes "Max-Forwards:
                             ' 69".
                             If maxforw > 0 AndAlso routeset <> False Then
-                                newline = newline & "Max-Forwards: " & maxforw - 1 & vbCrLf
+                                messagetext = messagetext & "Max-Forwards: " & maxforw - 1 & vbCrLf
                             ElseIf maxforw > 0 AndAlso routeset = False Then
-                                newline = newline & rw & vbCrLf
+                                messagetext = messagetext & cleanline & vbCrLf
                             End If
-                        ElseIf hline.ToLowerInvariant = "call-id" OrElse hline.ToLowerInvariant = "i" Then
-                            Lcallid = hcolon
-                            newline = newline & rw & vbCrLf
-                            Theader = Theader & rw & vbCrLf
-                        ElseIf hline.ToLowerInvariant = "route" Then
-                            If hcolon.Split(",").Length > 1 Then
-                                ruri = hcolon.Split(",").GetValue(0).ToString.Trim
-                                hcolon = hcolon.Replace(hcolon.Split(",").GetValue(0).ToString & ",", "").Trim
-                                newline = newline & "Route: " & hcolon & vbCrLf
+                        ElseIf headername.ToLowerInvariant = "call-id" OrElse headername.ToLowerInvariant = "i" Then
+                            callid = headervalue
+                            messagetext = messagetext & cleanline & vbCrLf
+                            replyheaders = replyheaders & cleanline & vbCrLf
+                        ElseIf headername.ToLowerInvariant = "route" Then
+                            If headervalue.Split(",").Length > 1 Then
+                                ruri = headervalue.Split(",").GetValue(0).ToString.Trim
+                                headervalue = headervalue.Replace(headervalue.Split(",").GetValue(0).ToString & ",", "").Trim
+                                messagetext = messagetext & "Route: " & headervalue & vbCrLf
                             Else
-                                If hcolon.Split(",").Length < 2 AndAlso reinvite <> False Then
-                                    newline = newline & Lines(i) & vbCrLf
+                                If headervalue.Split(",").Length < 2 AndAlso routetaken <> False Then
+                                    messagetext = messagetext & Lines(i) & vbCrLf
                                 Else
-                                    If hcolon.Split(",").Length < 2 AndAlso reinvite = False Then
-                                        ruri = hcolon
+                                    If headervalue.Split(",").Length < 2 AndAlso routetaken = False Then
+                                        ruri = headervalue
                                     End If
                                 End If
                             End If
                             ' A Route entry that names this server, either "listenip;lr" or
                             ' "listenip:ListenPort", is not used as the next hop. Only the first
-                            ' foreign Route takes effect, because reinvite is then set.
+                            ' foreign Route takes effect, because routetaken is then set.
                             If ruri.Contains(listenip & ";lr") = False Then
-                                If reinvite = False Then
+                                If routetaken = False Then
                                     If ruri.Contains(listenip & ":" & ListenPort) = False Then
-                                        NewTransport = SIPRouteMatching.Match(ruri).Groups(2).Value.Trim
-                                        ruri = SIPRuriMatching2.Match(NewTransport).Groups(3).Value.Trim
+                                        routeuri = SIPRouteMatching.Match(ruri).Groups(2).Value.Trim
+                                        ruri = SIPRuriMatching2.Match(routeuri).Groups(3).Value.Trim
                                         If ruri.Contains(":") Then
                                             contactip = ruri.Split(":").GetValue(0)
                                             contactport = ruri.Split(":").GetValue(1)
@@ -418,32 +414,32 @@ Partial Public Class TSRServer
                                             contactport = 5060
                                         End If
                                         routeset = True
-                                        reinvite = True
-                                        newline = newline & Lines(i) & vbCrLf
+                                        routetaken = True
+                                        messagetext = messagetext & Lines(i) & vbCrLf
                                     End If
                                 End If
                             End If
 
-                        ElseIf hline.ToLowerInvariant = "record-route" Then
-                            If hcolon.Split(",").Length > 1 Then
-                                ridline = hcolon
+                        ElseIf headername.ToLowerInvariant = "record-route" Then
+                            If headervalue.Split(",").Length > 1 Then
+                                recordroute = headervalue
                             Else
-                                If ContainsIP(hcolon, listenip) = False Then
-                                    If ridline = "" Then
-                                        ridline = hcolon
+                                If ContainsIP(headervalue, listenip) = False Then
+                                    If recordroute = "" Then
+                                        recordroute = headervalue
                                     Else
-                                        ridline = ridline & vbCrLf & "Record-Route: " & hcolon
+                                        recordroute = recordroute & vbCrLf & "Record-Route: " & headervalue
                                     End If
                                 End If
                             End If
-                        ElseIf hline.ToLowerInvariant = "cseq" Then
-                            newline = newline & rw & vbCrLf
-                            Theader = Theader & rw & vbCrLf
-                            Cseq = hcolon
+                        ElseIf headername.ToLowerInvariant = "cseq" Then
+                            messagetext = messagetext & cleanline & vbCrLf
+                            replyheaders = replyheaders & cleanline & vbCrLf
+                            Cseq = headervalue
                             If Not Cseq = "" Then
                                 ' CSeq needs both a number and a method. Otherwise stopparsing
                                 ' forces a 400 reply.
-                                If hcolon.Split(" ").Length < 2 Then
+                                If headervalue.Split(" ").Length < 2 Then
                                     stopparsing = True
                                     Continue For
                                 End If
@@ -453,45 +449,45 @@ Partial Public Class TSRServer
                             End If
                             If reply = False Then
                                 ' For requests, the CSeq method replaces the start-line method in
-                                ' both Method and Number. Example: "CSeq: 1 ACK" turns an INVITE
+                                ' both Method and StartLine. Example: "CSeq: 1 ACK" turns an INVITE
                                 ' start line into ACK.
                                 If Cseq.Split(" ").GetValue(1).ToString.Trim <> Method AndAlso stopparsing = False Then
-                                    Number = Replace(Number, Method, Cseq.Split(" ").GetValue(1).ToString.Trim)
+                                    StartLine = Replace(StartLine, Method, Cseq.Split(" ").GetValue(1).ToString.Trim)
                                     Method = Cseq.Split(" ").GetValue(1).ToString.Trim
                                 End If
                             End If
-                        ElseIf hline.ToLowerInvariant = "contact" OrElse hline.ToLowerInvariant = "m" Then
-                            Dim userphstr As String = ""
-                            hcolon = Regex.Replace(hcolon, "@+", "@")
-                            If TransportMatching.Match(hcolon).Success Then
-                                transporttmp = "TCP"
+                        ElseIf headername.ToLowerInvariant = "contact" OrElse headername.ToLowerInvariant = "m" Then
+                            Dim invalidhost As String = ""
+                            headervalue = Regex.Replace(headervalue, "@+", "@")
+                            If TransportMatching.Match(headervalue).Success Then
+                                contacttransport = "TCP"
                             End If
                             ' A Contact without a user part is matched as "sip:host[:port]"
                             ' instead. The replacement regex stays in use for the rest of this
                             ' call.
-                            If hcolon.Contains("@") = False Then
+                            If headervalue.Contains("@") = False Then
                                 SIPContactIPMatching = New Regex("(.:)([a-z|A-Z|0-9|\.|\-]+[:|0-9]*)(\?|>|;|$)")
                             End If
                             If Contact = "" Then
-                                If hcolon.ToLowerInvariant.Contains("expires") = True Then
+                                If headervalue.ToLowerInvariant.Contains("expires") = True Then
                                     ' SIPResMatching looks for "res=", which also matches the tail
                                     ' of "expires=", so ";expires=600" yields 600. A failed parse
                                     ' sets expval to 0.
-                                    Short.TryParse(SIPResMatching.Match(hcolon).Groups(2).ToString.Trim, NumberStyles.Integer, Nothing, expval)
+                                    Short.TryParse(SIPResMatching.Match(headervalue).Groups(2).ToString.Trim, NumberStyles.Integer, Nothing, expval)
                                 End If
                                 ' A "?" in a Contact value that lacks angle brackets makes the
                                 ' request invalid (400).
-                                If hcolon.Contains("?") AndAlso (Not hcolon.Contains("<") OrElse Not hcolon.Contains(">")) Then
+                                If headervalue.Contains("?") AndAlso (Not headervalue.Contains("<") OrElse Not headervalue.Contains(">")) Then
                                     stopparsing = True
                                 Else
-                                    If SIPContactIPMatching.Match(hcolon).Success = True Then
-                                        Contact = SIPContactIPMatching.Match(hcolon).Groups(2).Value
+                                    If SIPContactIPMatching.Match(headervalue).Success = True Then
+                                        Contact = SIPContactIPMatching.Match(headervalue).Groups(2).Value
 
                                         ' A letter in the host means a name, which is resolved by
                                         ' a blocking DNS call using the first address returned.
                                         ' Any failure falls back to the packet's own sender and
                                         ' port.
-                                        If Lookup.Match(Contact).Success Then
+                                        If HasLetters.Match(Contact).Success Then
                                             Try
                                                 If Contact.Contains(":") Then
                                                     Contact = Dns.GetHostEntry(Contact.Split(":").GetValue(0).ToString).AddressList(0).ToString & ":" & Contact.Split(":").GetValue(1)
@@ -510,42 +506,42 @@ Partial Public Class TSRServer
                                             ' the sender address, both in Contact and in the
                                             ' copied Contact line.
                                             If IsIpValid(Contact.Split(":").GetValue(0).ToString) = False Then
-                                                userphstr = Contact.Split(":").GetValue(0).ToString
+                                                invalidhost = Contact.Split(":").GetValue(0).ToString
                                                 Contact = sender & ":" & Contact.Split(":").GetValue(1).ToString
                                             End If
                                         End If
 
-                                        If hcolon.Contains(">;") = False Then
-                                            If userphstr = "" Then
-                                                newline = newline & Lines(i).Trim & vbCrLf
+                                        If headervalue.Contains(">;") = False Then
+                                            If invalidhost = "" Then
+                                                messagetext = messagetext & Lines(i).Trim & vbCrLf
                                             Else
-                                                newline = newline & Lines(i).Trim.Replace(userphstr, sender) & vbCrLf
+                                                messagetext = messagetext & Lines(i).Trim.Replace(invalidhost, sender) & vbCrLf
                                             End If
                                         Else
-                                            If userphstr = "" Then
+                                            If invalidhost = "" Then
                                                 ' Parameters after ">" are cut from the forwarded
                                                 ' Contact.
-                                                newline = newline & "Contact: " & hcolon.Split(">").GetValue(0).ToString.Trim & ">" & vbCrLf
+                                                messagetext = messagetext & "Contact: " & headervalue.Split(">").GetValue(0).ToString.Trim & ">" & vbCrLf
                                             Else
-                                                newline = newline & "Contact: " & hcolon.Split(">").GetValue(0).ToString.Trim.Replace(userphstr, sender) & ">" & vbCrLf
+                                                messagetext = messagetext & "Contact: " & headervalue.Split(">").GetValue(0).ToString.Trim.Replace(invalidhost, sender) & ">" & vbCrLf
                                             End If
                                         End If
-                                        If hcolon.ToLowerInvariant.Contains("methods") Then
-                                            newline = newline & "Allow: INVITE, OPTIONS, ACK" & vbCrLf
+                                        If headervalue.ToLowerInvariant.Contains("methods") Then
+                                            messagetext = messagetext & "Allow: INVITE, OPTIONS, ACK" & vbCrLf
                                         End If
                                     Else
-                                        Contact = hcolon
+                                        Contact = headervalue
                                     End If
                                 End If
                             End If
-                            Contact = Contact & ":" & transporttmp
-                        ElseIf hline.ToLowerInvariant = "user-agent" Then
+                            Contact = Contact & ":" & contacttransport
+                        ElseIf headername.ToLowerInvariant = "user-agent" Then
                             ' The lookup key is lowercased, so BannedSIPUATable keys must be
                             ' lowercase to match. A banned agent gets an empty packet, which means
                             ' nothing is sent.
-                            If BannedSIPUATable.ContainsKey(hcolon.ToLowerInvariant) Then
+                            If BannedSIPUATable.ContainsKey(headervalue.ToLowerInvariant) Then
                                 If Logging > 2 Then
-                                    LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Banned SIP UA (" & hcolon & "), ignoring incoming SIP packet from " & sender & ":" & senderport & "." & vbCrLf)
+                                    LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Banned SIP UA (" & headervalue & "), ignoring incoming SIP packet from " & sender & ":" & senderport & "." & vbCrLf)
                                 End If
 
                                 messageout.message = ""
@@ -554,70 +550,69 @@ Partial Public Class TSRServer
                                 messageout.transport = transport
                                 Return messageout
                             Else
-                                useragentstring = rw & vbCrLf
+                                useragentstring = cleanline & vbCrLf
                             End If
-                        ElseIf hline.ToLowerInvariant = "expires" Then
+                        ElseIf headername.ToLowerInvariant = "expires" Then
                             ' Only the first Expires header is kept.
-                            If newline.ToLowerInvariant.Contains("expires") = False Then
-                                Short.TryParse(hcolon, NumberStyles.Integer, Nothing, expval)
-                                newline = newline & rw & vbCrLf
+                            If messagetext.ToLowerInvariant.Contains("expires") = False Then
+                                Short.TryParse(headervalue, NumberStyles.Integer, Nothing, expval)
+                                messagetext = messagetext & cleanline & vbCrLf
                             End If
-                        ElseIf hline.ToLowerInvariant = "content-length" Then
-                        ElseIf hline.ToLowerInvariant = "l" Then
-                        ElseIf hline.ToLowerInvariant = "content-type" OrElse hline.ToLowerInvariant = "c" Then
-                            conlength = rw & vbCrLf
-                        ElseIf hline.ToLowerInvariant = "proxy-authorization" Then
-                        ElseIf hline.ToLowerInvariant = "subscription-state" Then
-                        ElseIf hline.ToLowerInvariant = "event" Then
-                        ElseIf hline.ToLowerInvariant = "accept" Then
-                        ElseIf hline.ToLowerInvariant = "server" Then
-                        ElseIf hline.ToLowerInvariant = "reason" Then
-                        ElseIf hline.ToLowerInvariant = "supported" Then
-                        ElseIf hline.ToLowerInvariant = "date" Then
-                        ElseIf hline.ToLowerInvariant = "timestamp" Then
-                        ElseIf hline.ToLowerInvariant = "remote-party-id" Then
-                        ElseIf hline.ToLowerInvariant = "min-se" Then
-                        ElseIf hline.ToLowerInvariant = "session-expires" Then
-                        ElseIf hline.ToLowerInvariant = "p-asserted-identity" Then
-                        ElseIf hline.ToLowerInvariant = "expries" Then
-                        ElseIf hline.ToLowerInvariant = "history-info" Then
-                        ElseIf hline.ToLowerInvariant.StartsWith("ms-") Then
+                        ElseIf headername.ToLowerInvariant = "content-length" Then
+                        ElseIf headername.ToLowerInvariant = "l" Then
+                        ElseIf headername.ToLowerInvariant = "content-type" OrElse headername.ToLowerInvariant = "c" Then
+                        ElseIf headername.ToLowerInvariant = "proxy-authorization" Then
+                        ElseIf headername.ToLowerInvariant = "subscription-state" Then
+                        ElseIf headername.ToLowerInvariant = "event" Then
+                        ElseIf headername.ToLowerInvariant = "accept" Then
+                        ElseIf headername.ToLowerInvariant = "server" Then
+                        ElseIf headername.ToLowerInvariant = "reason" Then
+                        ElseIf headername.ToLowerInvariant = "supported" Then
+                        ElseIf headername.ToLowerInvariant = "date" Then
+                        ElseIf headername.ToLowerInvariant = "timestamp" Then
+                        ElseIf headername.ToLowerInvariant = "remote-party-id" Then
+                        ElseIf headername.ToLowerInvariant = "min-se" Then
+                        ElseIf headername.ToLowerInvariant = "session-expires" Then
+                        ElseIf headername.ToLowerInvariant = "p-asserted-identity" Then
+                        ElseIf headername.ToLowerInvariant = "expries" Then
+                        ElseIf headername.ToLowerInvariant = "history-info" Then
+                        ElseIf headername.ToLowerInvariant.StartsWith("ms-") Then
 
                         Else
                             ' Any header not named above is copied through. The named headers with
                             ' empty branches are dropped on purpose.
-                            newline = newline & rw & vbCrLf
+                            messagetext = messagetext & cleanline & vbCrLf
                         End If
                     End If
                 Next
 
                 ' A request without Max-Forwards gets the value 70.
-                If newline.ToLowerInvariant.Contains("max-forwards") = False Then
-                    newline = newline & "Max-Forwards: 70" & vbCrLf
+                If messagetext.ToLowerInvariant.Contains("max-forwards") = False Then
+                    messagetext = messagetext & "Max-Forwards: 70" & vbCrLf
                 End If
 
                 ' Error checks are applied in this order: 400, 416, 483, 482. Each one replies to
                 ' the sender's own address and port.
                 If stopparsing = True Then
-                    newline = "SIP/2.0 400 Invalid Request" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & "Server: TSRServer/" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf & vbCrLf
+                    messagetext = "SIP/2.0 400 Invalid Request" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders & "Server: TSRServer/" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf & vbCrLf
                     contactip = sender
                     contactport = senderport
                 ElseIf ruri = "Failed" Then
-                    newline = "SIP/2.0 416 Unsupported URI Scheme" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
-                    loopfound = True
+                    messagetext = "SIP/2.0 416 Unsupported URI Scheme" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                    handled = True
                     contactip = sender
                     contactport = senderport
                 ElseIf Method <> "OPTIONS" AndAlso maxforw = 0 Then
-                    newline = "SIP/2.0 483 Too Many Hops" & vbCrLf & "Via: " & origvia & vbCrLf & newline & ridline & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                    messagetext = "SIP/2.0 483 Too Many Hops" & vbCrLf & "Via: " & origvia & vbCrLf & messagetext & recordroute & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                     contactip = sender
                     contactport = senderport
-                ElseIf Branch <> "" AndAlso newline.Contains(Branch) Then
-                    newline = "SIP/2.0 482 Loop Detected" & vbCrLf & "Via: " & origvia & vbCrLf & newline & ridline & "Server: TSRServer/" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                ElseIf Branch <> "" AndAlso messagetext.Contains(Branch) Then
+                    messagetext = "SIP/2.0 482 Loop Detected" & vbCrLf & "Via: " & origvia & vbCrLf & messagetext & recordroute & "Server: TSRServer/" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                     contactip = sender
                     contactport = senderport
                 Else
                     If expval < 0 Then expval = 0
-                    newline = "Via: " & origvia & vbCrLf & newline
+                    messagetext = "Via: " & origvia & vbCrLf & messagetext
                     If reply Then
                         If status > 99 AndAlso status < 200 Then
                             messageout.command = "Provisional"
@@ -627,68 +622,68 @@ Partial Public Class TSRServer
                         End If
                     End If
 
-                    If NewTransport = "" AndAlso ridline <> "" AndAlso ContainsIP(ridline, listenip) = False Then
-                        ridline = "Record-Route: " & ridline & vbCrLf
+                    If routeuri = "" AndAlso recordroute <> "" AndAlso ContainsIP(recordroute, listenip) = False Then
+                        recordroute = "Record-Route: " & recordroute & vbCrLf
                     End If
-                    If Method = "ACK" Then loopfound = True
-                    If reply = False AndAlso loopfound <> False AndAlso Not (fwdaddr Is Nothing) Then
-                        newline = "SIP/2.0 302 Moved Temporarily" & vbCrLf & "Via: " & origvia & vbCrLf & Theader
+                    If Method = "ACK" Then handled = True
+                    If reply = False AndAlso handled <> False AndAlso Not (fwdaddr Is Nothing) Then
+                        messagetext = "SIP/2.0 302 Moved Temporarily" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders
                         For Each rp As String In fwdaddr
-                            Dim routee As String = rp
+                            Dim contacturi As String = rp
                             If SippyLNR = True Then
-                                If routee.Contains("@") = False Then
-                                    routee = routee & "@" & sender
+                                If contacturi.Contains("@") = False Then
+                                    contacturi = contacturi & "@" & sender
                                 End If
-                                newline = newline & "Contact: Transfer <sip:" & fromuser & ";npdi;rn=" & routee & ">" & vbCrLf
+                                messagetext = messagetext & "Contact: Transfer <sip:" & dialednumber & ";npdi;rn=" & contacturi & ">" & vbCrLf
                             Else
-                                If routee.Contains("@") = False Then
-                                    routee = "sip:" & routee & "@" & sender
+                                If contacturi.Contains("@") = False Then
+                                    contacturi = "sip:" & contacturi & "@" & sender
                                 End If
-                                newline = newline & "Contact: <" & routee & ">" & vbCrLf
+                                messagetext = messagetext & "Contact: <" & contacturi & ">" & vbCrLf
                             End If
                         Next
-                        newline = newline & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                        messagetext = messagetext & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                         If PerformanceCounterInitialized Then SIPSuccCnt.Increment()
-                    ElseIf reply = False AndAlso loopfound <> False AndAlso fwdaddr Is Nothing AndAlso SippyLNR = True AndAlso fromuser <> "" Then
-                        newline = "SIP/2.0 302 Moved Temporarily" & vbCrLf & "Via: " & origvia & vbCrLf & Theader
-                        newline = newline & "Contact: Transfer <sip:" & fromuser & ";>" & vbCrLf
-                        newline = newline & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                    ElseIf reply = False AndAlso handled <> False AndAlso fwdaddr Is Nothing AndAlso SippyLNR = True AndAlso dialednumber <> "" Then
+                        messagetext = "SIP/2.0 302 Moved Temporarily" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders
+                        messagetext = messagetext & "Contact: Transfer <sip:" & dialednumber & ";>" & vbCrLf
+                        messagetext = messagetext & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                         If PerformanceCounterInitialized Then SIPSuccCnt.Increment()
                     Else
                         ' These methods get a 501 before the 404 check, whether or not a route was
                         ' found.
                         If Method = "REGISTER" OrElse Method = "REFER" OrElse Method = "SUBSCRIBE" Then
-                            newline = "SIP/2.0 501 Not Implemented" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & ridline & "Content-Length: 0" & vbCrLf & vbCrLf
-                            loopfound = True
+                            messagetext = "SIP/2.0 501 Not Implemented" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders & recordroute & "Content-Length: 0" & vbCrLf & vbCrLf
+                            handled = True
                             If PerformanceCounterInitialized Then SIPFailCnt.Increment()
-                        ElseIf reply = False AndAlso loopfound <> False AndAlso Method <> "ACK" AndAlso fwdaddr Is Nothing Then
-                            newline = "SIP/2.0 404 Not found" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & ridline & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                        ElseIf reply = False AndAlso handled <> False AndAlso Method <> "ACK" AndAlso fwdaddr Is Nothing Then
+                            messagetext = "SIP/2.0 404 Not found" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders & recordroute & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                             If PerformanceCounterInitialized Then SIPFailCnt.Increment()
                         ElseIf Method = "OPTIONS" Then
-                            newline = "SIP/2.0 200 OK" & vbCrLf & "Via: " & origvia & vbCrLf & Theader & ridline & "Contact: <sip:" & listenip & ":" & ListenPort & ">" & vbCrLf & "Allow: INVITE, ACK, CANCEL, BYE" & vbCrLf & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Accept: application/sdp" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
-                            loopfound = True
+                            messagetext = "SIP/2.0 200 OK" & vbCrLf & "Via: " & origvia & vbCrLf & replyheaders & recordroute & "Contact: <sip:" & listenip & ":" & ListenPort & ">" & vbCrLf & "Allow: INVITE, ACK, CANCEL, BYE" & vbCrLf & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Accept: application/sdp" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                            handled = True
                             If PerformanceCounterInitialized Then SIPSuccCnt.Increment()
                         End If
                     End If
 
-                    If listport <> 0 AndAlso routeset AndAlso (loopfound OrElse Method = "INVITE") Then
+                    If listport <> 0 AndAlso routeset AndAlso (handled OrElse Method = "INVITE") Then
                         For bodyline = i To Lines.Length - 2
                             ' Only responses get the body lines; for requests nothing after the
                             ' blank line is copied.
                             If reply = True Then
-                                newline = newline & Lines(bodyline) & vbCrLf
+                                messagetext = messagetext & Lines(bodyline) & vbCrLf
                             End If
                         Next
                     Else
-                        newline = newline & vbCrLf
+                        messagetext = messagetext & vbCrLf
                     End If
 
                     If listport = -1 Then
-                        newline = newline.Replace("Content-Length: " & listport & vbCrLf, "")
+                        messagetext = messagetext.Replace("Content-Length: " & listport & vbCrLf, "")
                     End If
 
-                    If Regex.IsMatch(Number, "\?\.*\s+") Then
-                        newline = Regex.Replace(newline, ".\?\.*\s+", " ")
+                    If Regex.IsMatch(StartLine, "\?\.*\s+") Then
+                        messagetext = Regex.Replace(messagetext, ".\?\.*\s+", " ")
                     End If
 
                 End If
@@ -704,9 +699,9 @@ Partial Public Class TSRServer
                 ' An ACK that this server did not answer itself, sent to its own address without
                 ' ";lr", is consumed and nothing is sent.
                 If Method = "ACK" Then
-                    If loopfound = False Then
-                        If Number.ToLowerInvariant.Contains(listenip & " ") OrElse Number.ToLowerInvariant.Contains(listenip & ":" & receivedport) Then
-                            If Number.ToLowerInvariant.Contains(listenip & ";lr") = False Then
+                    If handled = False Then
+                        If StartLine.ToLowerInvariant.Contains(listenip & " ") OrElse StartLine.ToLowerInvariant.Contains(listenip & ":" & receivedport) Then
+                            If StartLine.ToLowerInvariant.Contains(listenip & ";lr") = False Then
                                 GoTo skipsend
                             End If
                         End If
@@ -717,19 +712,19 @@ Partial Public Class TSRServer
                 If contactport <> 0 AndAlso Regex.IsMatch(contactip, "\.255$") = False Then
                     If sendmessage AndAlso contactip <> "" Then
                         ' A response is passed on only if this server's own Via was present in it.
-                        If reply = False OrElse okpresent = True Then
+                        If reply = False OrElse ownviapresent = True Then
                             If PerformanceCounterInitialized Then
                                 SIPReqRecvdCnt.Increment()
                                 SIPReqRecvdRateCnt.Increment()
                             End If
-                            If loopfound Then
+                            If handled Then
                                 ' An ACK returns messageout with an empty message and no target,
                                 ' so nothing is sent for it.
                                 If Method <> "ACK" Then
-                                    messageout.message = newline
+                                    messageout.message = messagetext
                                     ' Header block for an error reply. It has no status line; the
                                     ' request's Via, From, To, Call-ID and CSeq are copied back.
-                                    messageout.errorpacket = "Via: " & origvia & vbCrLf & Theader & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
+                                    messageout.errorpacket = "Via: " & origvia & vbCrLf & replyheaders & "Server: TSRServer/v" & My.Application.Info.Version.ToString.Substring(0, 3) & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf
                                     ' Every outgoing message is addressed to sender:senderport,
                                     ' never to contactip or contactport. Those only decide above
                                     ' whether anything is sent at all.
@@ -737,7 +732,7 @@ Partial Public Class TSRServer
                                     messageout.sendtoport = senderport
                                     messageout.sender = sender
                                     messageout.senderport = senderport
-                                    messageout.callid = Lcallid
+                                    messageout.callid = callid
                                     messageout.branch = Branch
                                     messageout.transport = transport
                                 End If
@@ -761,7 +756,7 @@ skipsend:
                 Return messageout
             End If
         End If
-        Return sippingpacket
+        Return Nothing
     End Function
 
 End Class
