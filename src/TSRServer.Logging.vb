@@ -51,13 +51,13 @@ Partial Public Class TSRServer
     Public Sub Timer_Tick(ByVal sender As Object, _
                       ByVal e As Timers.ElapsedEventArgs)
 
-        Dim loggingactive As Integer
+        Dim SavedLogging As Integer
 
         ' Rotate once 24 hours have passed since StartTime. StartTime is reset to midnight below,
         ' so later rotations happen on the first tick after each midnight.
         If Now.Subtract(StartTime).TotalSeconds > 24 * 3600 Then
 
-            loggingactive = Logging
+            SavedLogging = Logging
 
             ' Pads month and day to two digits, so month 3 and day 7 give "...03" and "...07", one
             ' file per day.
@@ -91,7 +91,7 @@ Partial Public Class TSRServer
 
                 ' Only reached if the new file opened. On failure Logging stays 0, which is the
                 ' logging being disabled that the event log reports.
-                Logging = loggingactive
+                Logging = SavedLogging
             Catch
                 WritetoEventLog("Could not open log file: " & LogFile & ". Disabling logging...", EventLogEntryType.Error)
             End Try
@@ -233,15 +233,15 @@ Partial Public Class TSRServer
     Private Shared Sub SIPUDPListener()
         While Not StopSIPThreads
 
-            Dim b As Byte()
+            Dim ReceivedBytes As Byte()
             Dim RemoteIpEndPoint As IPEndPoint
             Dim PacketData As SendPacket
             Try
                 PacketData = New SendPacket
                 RemoteIpEndPoint = Nothing
-                b = udplistener.Receive(RemoteIpEndPoint)
+                ReceivedBytes = udplistener.Receive(RemoteIpEndPoint)
                 ' Trims NUL padding so only the text payload is checked and forwarded.
-                PacketData.message = System.Text.Encoding.UTF8.GetString(b).Trim(vbNullChar)
+                PacketData.message = System.Text.Encoding.UTF8.GetString(ReceivedBytes).Trim(vbNullChar)
 
                 ' Payloads of 4 characters or fewer are dropped without a reply.
                 If PacketData.message.Length > 4 Then
@@ -250,14 +250,14 @@ Partial Public Class TSRServer
                     PacketData.receivedport = ListenPort
                     PacketData.transport = "UDP"
 
-                    Dim UDPSender_Instance1 As UDPSender
-                    UDPSender_Instance1 = New UDPSender(PacketData)
-                    Dim trdUDPSender_thread1 As Thread
+                    Dim Sender As UDPSender
+                    Sender = New UDPSender(PacketData)
+                    Dim SenderThread As Thread
                     ' One background thread per request, so a slow reply does not hold up
                     ' receiving and does not keep the process alive on stop.
-                    trdUDPSender_thread1 = New Thread(AddressOf UDPSender_Instance1.SendUDPPacket)
-                    trdUDPSender_thread1.IsBackground = True
-                    trdUDPSender_thread1.Start()
+                    SenderThread = New Thread(AddressOf Sender.SendUDPPacket)
+                    SenderThread.IsBackground = True
+                    SenderThread.Start()
                 End If
 
             Catch ex As IOException

@@ -79,7 +79,7 @@ Partial Public Class TSRServer
     Public Shared SQLSelectClause As String = "SELECT TOP 1 [RegEx], [URI] from [%tablename%] with (NOLOCK) where [Prefix]=substring('%number%', 1, len([Prefix])) order by len([Prefix]) desc"
     Public Shared SelectClause As String = ""
 
-    Private Shared Resource As String = "TSRServer.applications.ico"
+    Private Shared IconResource As String = "TSRServer.applications.ico"
 
     Private Shared HTTPServerEnabled As Boolean = False
     Private Shared HTTPServerPort As Integer = 8080
@@ -127,8 +127,8 @@ Partial Public Class TSRServer
     Private Shared dataSet As New System.Data.DataSet
     Private Shared RoutesTable As DataTable = dataSet.Tables.Add("Routes")
 
-    Private Shared LPBlock As IPAddress = IPAddress.Parse("127.0.0.0")
-    Private Shared LPPMask As IPAddress = IPAddress.Parse("255.0.0.0")
+    Private Shared LoopbackNetwork As IPAddress = IPAddress.Parse("127.0.0.0")
+    Private Shared LoopbackMask As IPAddress = IPAddress.Parse("255.0.0.0")
 
     Public Sub New()
         MyBase.New()
@@ -170,7 +170,7 @@ Partial Public Class TSRServer
         HasLetters = New Regex("[a-z]", RegexOptions.IgnoreCase)
         Try
             Dim DestinationAddress As IPAddress = IPAddress.Parse(If(HasLetters.IsMatch(DestinationStr), Resolve(DestinationStr), DestinationStr))
-            If IsIpInNetwork(DestinationAddress, LPBlock, LPPMask) Then
+            If IsIpInNetwork(DestinationAddress, LoopbackNetwork, LoopbackMask) Then
                 ListenIP = "127.0.0.1"
                 Exit Try
             End If
@@ -188,7 +188,7 @@ Partial Public Class TSRServer
                     Address(j) = OutBytes(j)
                 Next
             End Using
-            LocalEndPoint = CType(RemoteEndPoint.Create(Address), IPEndPoint)
+            LocalEndPoint = RemoteEndPoint.Create(Address)
             ListenIP = LocalEndPoint.Address.ToString()
         Catch ex As Exception
             ListenIP = PreferredIP
@@ -431,9 +431,9 @@ Partial Public Class TSRServer
                 HTTPServer.Start()
                 'start up the http listener
 
-                Dim ptemp As HTTPSession = New HTTPSession(HTTPServer)
+                Dim Session As HTTPSession = New HTTPSession(HTTPServer)
 
-                HTTPServerThread = New Thread(New ThreadStart(AddressOf ptemp.ProcessThread))
+                HTTPServerThread = New Thread(New ThreadStart(AddressOf Session.ProcessThread))
                 HTTPServerThread.Start()
                 WritetoEventLog("Web server started on port " & HTTPServerPort, EventLogEntryType.Information)
                 If Logging Then LogWriter(writer, (Date.Now).ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Web server started on port " & HTTPServerPort & vbCrLf)
@@ -489,7 +489,7 @@ Partial Public Class TSRServer
         ContentTypes("css") = "text/css"
         httpMenuOptions("sendlogin") = Encoding.ASCII.GetBytes(Resources.GetFromResources("TSRServer.Login.html"))
         httpMenuOptions("delete.png") = Resources.GetBinaryFromResources("TSRServer.delete.png")
-        httpMenuOptions("favicon.ico") = Resources.GetBinaryFromResources(Resource)
+        httpMenuOptions("favicon.ico") = Resources.GetBinaryFromResources(IconResource)
         EventType("Information") = "Info"
         EventType("Warning") = "Warning"
         EventType("Error") = "Error"
