@@ -16,14 +16,14 @@ Partial Public Class TSRServer
             Try
 
                 Dim foundRows As DataRow()
-                Dim Regex As String
+                Dim RegExValue As String
                 Dim Route As String
                 Dim Prefix As String
 
                 foundRows = RoutesTable.Select("Prefix = substring('" & Number.Replace("'", "''") & "', 1, Len)", "Len DESC")
                 If foundRows.Length > 0 Then
                     Prefix = Trim(If(IsDBNull(foundRows(0)(0)), "", foundRows(0)(0)))
-                    Regex = Trim(If(IsDBNull(foundRows(0)(1)), "^.*$", foundRows(0)(1)))
+                    RegExValue = Trim(If(IsDBNull(foundRows(0)(1)), "^.*$", foundRows(0)(1)))
                     Route = Trim(If(IsDBNull(foundRows(0)(2)), "", foundRows(0)(2)))
                     If Prefix <> "" AndAlso Route <> "" Then
                         If Output Is Nothing Then
@@ -31,7 +31,7 @@ Partial Public Class TSRServer
                         Else
                             ReDim Preserve Output(Output.Length)
                         End If
-                        Output(Output.Length - 1).RegEx = Regex.ToLowerInvariant
+                        Output(Output.Length - 1).RegEx = RegExValue.ToLowerInvariant
                         Output(Output.Length - 1).URI = Route
                     End If
                 End If
@@ -49,9 +49,9 @@ Partial Public Class TSRServer
                     foundRows = RoutesTable.Select("Prefix = 'default'")
                     If foundRows.Length > 0 Then
                         Prefix = Trim(If(IsDBNull(foundRows(0)(0)), "", foundRows(0)(0)))
-                        Regex = Trim(If(IsDBNull(foundRows(0)(1)), "^.*$", foundRows(0)(1)))
+                        RegExValue = Trim(If(IsDBNull(foundRows(0)(1)), "^.*$", foundRows(0)(1)))
                         Route = Trim(If(IsDBNull(foundRows(0)(2)), "", foundRows(0)(2)))
-                        If Regex = "NULL" Then Regex = "^.*$"
+                        If RegExValue = "NULL" Then RegExValue = "^.*$"
 
                         If Prefix <> "" AndAlso Route <> "" Then
                             If Output Is Nothing Then
@@ -59,7 +59,7 @@ Partial Public Class TSRServer
                             Else
                                 ReDim Preserve Output(Output.Length)
                             End If
-                            Output(Output.Length - 1).RegEx = Regex.ToLowerInvariant
+                            Output(Output.Length - 1).RegEx = RegExValue.ToLowerInvariant
                             Output(Output.Length - 1).URI = Route
 
                         End If
@@ -86,20 +86,20 @@ Partial Public Class TSRServer
                         SQL_command.CommandText = SelectClause.Replace("%number%", Number.Replace("'", "").Replace("%", ""))
 
                         Using SQL_Reader As SqlClient.SqlDataReader = SQL_command.ExecuteReader
-                            Dim Regex As String
+                            Dim RegExValue As String
                             Dim Route As String
 
                             While SQL_Reader.Read
-                                Regex = Trim(If(IsDBNull(SQL_Reader(0)), "^.*$", SQL_Reader(0)))
+                                RegExValue = Trim(If(IsDBNull(SQL_Reader(0)), "^.*$", SQL_Reader(0)))
                                 Route = Trim(If(IsDBNull(SQL_Reader(1)), "", SQL_Reader(1)))
-                                If Regex = "NULL" Then Regex = "^.*$"
+                                If RegExValue = "NULL" Then RegExValue = "^.*$"
                                 If Route <> "" Then
                                     If Output Is Nothing Then
                                         ReDim Output(0)
                                     Else
                                         ReDim Preserve Output(Output.Length)
                                     End If
-                                    Output(Output.Length - 1).RegEx = Regex.ToLowerInvariant
+                                    Output(Output.Length - 1).RegEx = RegExValue.ToLowerInvariant
                                     Output(Output.Length - 1).URI = Route
                                 End If
                             End While
@@ -121,19 +121,19 @@ Partial Public Class TSRServer
                             SQL_command.CommandText = SQL_command.CommandText.Replace("%tablename%", TableName)
 
                             Using SQL_DefaultRoute_Reader As SqlClient.SqlDataReader = SQL_command.ExecuteReader
-                                Dim Regex As String
+                                Dim RegExValue As String
                                 Dim Route As String
                                 While SQL_DefaultRoute_Reader.Read
-                                    Regex = Trim(If(IsDBNull(SQL_DefaultRoute_Reader(0)), "^.*$", SQL_DefaultRoute_Reader(0)))
+                                    RegExValue = Trim(If(IsDBNull(SQL_DefaultRoute_Reader(0)), "^.*$", SQL_DefaultRoute_Reader(0)))
                                     Route = Trim(If(IsDBNull(SQL_DefaultRoute_Reader(1)), "", SQL_DefaultRoute_Reader(1)))
-                                    If Regex = "NULL" Then Regex = "^.*$"
+                                    If RegExValue = "NULL" Then RegExValue = "^.*$"
                                     If Route <> "" Then
                                         If Output Is Nothing Then
                                             ReDim Output(0)
                                         Else
                                             ReDim Preserve Output(Output.Length)
                                         End If
-                                        Output(Output.Length - 1).RegEx = Regex.ToLowerInvariant
+                                        Output(Output.Length - 1).RegEx = RegExValue.ToLowerInvariant
                                         Output(Output.Length - 1).URI = Route
                                     End If
                                 End While
@@ -165,12 +165,12 @@ Partial Public Class TSRServer
                 Dim Properties As System.Net.NetworkInformation.IPInterfaceProperties = Adapter.GetIPProperties()
                 Dim DNSServers As System.Net.NetworkInformation.IPAddressCollection = Properties.DnsAddresses
                 If DNSServers.Count > 0 Then
-                    For Each IPAddy In DNSServers
+                    For Each DNSServer In DNSServers
                         Try
-                            If (IPAddy.AddressFamily = Net.Sockets.AddressFamily.InterNetwork) Then ' Needs to be IPv4
+                            If (DNSServer.AddressFamily = Net.Sockets.AddressFamily.InterNetwork) Then ' Needs to be IPv4
 
                                 ' DNS header: transaction ID, flags, one question, no answer/authority/additional RRs
-                                Dim Quries() As Byte = {0, 51, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0}
+                                Dim Query() As Byte = {0, 51, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0}
                                 ' Query type NAPTR, class IN
                                 Dim DNSRecord() As Byte = {0, 35, 0, 1}
 
@@ -191,30 +191,28 @@ Partial Public Class TSRServer
                                     End If
                                 Next
 
-                                ReDim Preserve Quries(Quries.Length + ResolveUrl.Length + 4)
-                                Array.Copy(System.Text.Encoding.ASCII.GetBytes(ResolveUrl), 0, Quries, 12, ResolveUrl.Length)
-                                Array.Copy(DNSRecord, 0, Quries, 13 + ResolveUrl.Length, 4)
+                                ReDim Preserve Query(Query.Length + ResolveUrl.Length + 4)
+                                Array.Copy(System.Text.Encoding.ASCII.GetBytes(ResolveUrl), 0, Query, 12, ResolveUrl.Length)
+                                Array.Copy(DNSRecord, 0, Query, 13 + ResolveUrl.Length, 4)
 
-                                Dim DNSServerEP As New System.Net.IPEndPoint(IPAddy, 53)
+                                Dim DNSServerEP As New System.Net.IPEndPoint(DNSServer, 53)
                                 Dim DNSSendTime As DateTime = Now
-                                DNSSOCK.SendTo(Quries, 0, Quries.Length, SocketFlags.None, DNSServerEP)
+                                DNSSOCK.SendTo(Query, 0, Query.Length, SocketFlags.None, DNSServerEP)
 
                                 Do
                                     Dim myData(1023) As Byte
                                     DNSSOCK.ReceiveFrom(myData, 0, myData.Length, SocketFlags.None, DNSServerEP)
                                     Dim myResponse As String = System.Text.Encoding.UTF8.GetString(myData)
-                                    Dim pattern As Char() = New Char() {vbNullChar}
-                                    Dim textchunk As String = myResponse.Trim(pattern)
+                                    Dim textchunk As String = myResponse.Trim(vbNullChar)
 
-                                    Dim MyResult As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
-                                    If MyResult.Match(textchunk).Success = True Then
+                                    Dim NAPTRMatching As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
+                                    If NAPTRMatching.Match(textchunk).Success = True Then
                                         DNSSOCK.Close()
-                                        Output = Regex.Replace("+" & E164Address, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
+                                        Output = Regex.Replace("+" & E164Address, NAPTRMatching.Match(textchunk).Groups(2).ToString, NAPTRMatching.Match(textchunk).Groups(4).ToString)
                                         Return Output
                                     Else
                                         Thread.Sleep(100)
-                                        Dim _TimeDiff As TimeSpan = Now.Subtract(DNSSendTime)
-                                        If _TimeDiff.TotalSeconds > 5 Then
+                                        If Now.Subtract(DNSSendTime).TotalSeconds > 5 Then
                                             Exit Do
                                         End If
                                     End If
@@ -230,7 +228,7 @@ Partial Public Class TSRServer
         Else
             Try
                 ' DNS header: transaction ID, flags, one question, no answer/authority/additional RRs
-                Dim Quries() As Byte = {0, 51, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0}
+                Dim Query() As Byte = {0, 51, 1, 0, 0, 1, 0, 0, 0, 0, 0, 0}
                 ' Query type NAPTR, class IN
                 Dim DNSRecord() As Byte = {0, 35, 0, 1}
 
@@ -251,30 +249,28 @@ Partial Public Class TSRServer
                     End If
                 Next
 
-                ReDim Preserve Quries(Quries.Length + ResolveUrl.Length + 4)
-                Array.Copy(System.Text.Encoding.ASCII.GetBytes(ResolveUrl), 0, Quries, 12, ResolveUrl.Length)
-                Array.Copy(DNSRecord, 0, Quries, 13 + ResolveUrl.Length, 4)
+                ReDim Preserve Query(Query.Length + ResolveUrl.Length + 4)
+                Array.Copy(System.Text.Encoding.ASCII.GetBytes(ResolveUrl), 0, Query, 12, ResolveUrl.Length)
+                Array.Copy(DNSRecord, 0, Query, 13 + ResolveUrl.Length, 4)
 
                 Dim DNSServerEP As New System.Net.IPEndPoint(IPAddress.Parse("127.0.0.1"), 53)
                 Dim DNSSendTime As DateTime = Now
-                DNSSOCK.SendTo(Quries, 0, Quries.Length, SocketFlags.None, DNSServerEP)
+                DNSSOCK.SendTo(Query, 0, Query.Length, SocketFlags.None, DNSServerEP)
 
                 Do
                     Dim myData(1023) As Byte
                     DNSSOCK.ReceiveFrom(myData, 0, myData.Length, SocketFlags.None, DNSServerEP)
                     Dim myResponse As String = System.Text.Encoding.UTF8.GetString(myData)
-                    Dim pattern As Char() = New Char() {vbNullChar}
-                    Dim textchunk As String = myResponse.Trim(pattern)
+                    Dim textchunk As String = myResponse.Trim(vbNullChar)
 
-                    Dim MyResult As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
-                    If MyResult.Match(textchunk).Success = True Then
+                    Dim NAPTRMatching As New Regex("(!)([^!]+)(!)(sip:.+)(!)", RegexOptions.IgnoreCase)
+                    If NAPTRMatching.Match(textchunk).Success = True Then
                         DNSSOCK.Close()
-                        Output = Regex.Replace("+" & E164Address, MyResult.Match(textchunk).Groups(2).ToString, MyResult.Match(textchunk).Groups(4).ToString)
+                        Output = Regex.Replace("+" & E164Address, NAPTRMatching.Match(textchunk).Groups(2).ToString, NAPTRMatching.Match(textchunk).Groups(4).ToString)
                         Return Output
                     Else
                         Thread.Sleep(100)
-                        Dim _TimeDiff As TimeSpan = Now.Subtract(DNSSendTime)
-                        If _TimeDiff.TotalSeconds > 5 Then
+                        If Now.Subtract(DNSSendTime).TotalSeconds > 5 Then
                             Exit Do
                         End If
                     End If
@@ -313,7 +309,7 @@ Partial Public Class TSRServer
         Return False
 
     End Function
-    Private Shared Function IsIpValid(ByVal ipAddress As [String]) As Boolean
+    Private Shared Function IsIpValid(ByVal ipAddress As String) As Boolean
         Try
 
             If ipAddress = "0.0.0.0" Then
