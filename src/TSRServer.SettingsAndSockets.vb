@@ -30,12 +30,11 @@ Partial Public Class TSRServer
 
     Public Function Read_Settings() As Integer
         'Declare Variables
-        Dim sErrString As String = ""
-        Dim sXStr As String = "" 'Temphold For INI Procedure
+        Dim ListenPortSetting As String = ""
         Try
             If System.IO.File.Exists(sINIFile) = True Then
                 Dim Crypto As New Simple3Des("Zxfe32s")
-                sXStr = sGetINI(sINIFile, "Server", "ListenPort", 5060, True)
+                ListenPortSetting = sGetINI(sINIFile, "Server", "ListenPort", 5060, True)
                 Logging = sGetINI(sINIFile, "Server", "Logging", 0, True)
                 GUIPort = sGetINI(sINIFile, "Server", "GUIPort", 3095, True)
                 TechPrefixLength = sGetINI(sINIFile, "Server", "TechPrefixLength", 0, True)
@@ -89,8 +88,8 @@ Partial Public Class TSRServer
         Catch
             Return 1
         End Try
-        If sXStr <> 5060 Then
-            Integer.TryParse(sXStr, System.Globalization.NumberStyles.Integer, Nothing, ListenPort)
+        If ListenPortSetting <> 5060 Then
+            Integer.TryParse(ListenPortSetting, System.Globalization.NumberStyles.Integer, Nothing, ListenPort)
             If ListenPort < 0 OrElse ListenPort > 65535 Then ListenPort = 5060
         End If
         'Successful load
@@ -173,19 +172,19 @@ Partial Public Class TSRServer
             Try
                 If sendtoserver = True AndAlso ReceivedSIPPacket.sendtoport = GUIPort Then
                     ' Yes, then handle the command (delete a route from the memory cache or clear the log)
-                    Dim pstr1 As String = Regex.Split(ReceivedSIPPacket.message, "\r\n").GetValue(0).ToString
-                    Dim pstr2 As String = Regex.Split(ReceivedSIPPacket.message, "\r\n").GetValue(1).ToString
-                    If pstr1 = "DeleteRoute" Then
-                        If MemoryCache.ContainsKey(pstr2) Then
-                            MemoryCache.Remove(pstr2)
-                            UpdateGUI("Status_Label", "Memory cache entry for " & pstr2 & " has been removed.")
-                            WritetoEventLog("Memory cache entry for " & pstr2 & " has been removed.", EventLogEntryType.Information)
+                    Dim GUICommand As String = Regex.Split(ReceivedSIPPacket.message, "\r\n").GetValue(0).ToString
+                    Dim GUIArgument As String = Regex.Split(ReceivedSIPPacket.message, "\r\n").GetValue(1).ToString
+                    If GUICommand = "DeleteRoute" Then
+                        If MemoryCache.ContainsKey(GUIArgument) Then
+                            MemoryCache.Remove(GUIArgument)
+                            UpdateGUI("Status_Label", "Memory cache entry for " & GUIArgument & " has been removed.")
+                            WritetoEventLog("Memory cache entry for " & GUIArgument & " has been removed.", EventLogEntryType.Information)
                         End If
-                    ElseIf pstr1 = "ClearLog" Then
+                    ElseIf GUICommand = "ClearLog" Then
                         ' --------------------------------------
                         ' Clear the log file
                         Try
-                            Dim OutVar As Integer = Logging
+                            Dim SavedLogging As Integer = Logging
                             Logging = 0
                             While Logwriting
                                 System.Threading.Thread.Sleep(10)
@@ -198,7 +197,7 @@ Partial Public Class TSRServer
                             Try
                                 writer = New System.IO.StreamWriter(LogFile, False)
                                 writer.AutoFlush = True
-                                Logging = OutVar
+                                Logging = SavedLogging
                                 UpdateGUI("Status_Label", "Log file cleared.")
                             Catch e As Exception
                                 UpdateGUI("Status_Label", "Logging is disabled. " & e.Message)
@@ -218,20 +217,20 @@ Partial Public Class TSRServer
                         ' -------------------------------------------------------------------------------------------
                     End If
                     ' ---------------------------------------------------------------
-                    Dim SendPacket As SendPacket = SIPProcessor(ReceivedSIPPacket.message, ReceivedSIPPacket.sendto, ReceivedSIPPacket.sendtoport, ReceivedSIPPacket.receivedport, ReceivedSIPPacket.transport)
+                    Dim Reply As SendPacket = SIPProcessor(ReceivedSIPPacket.message, ReceivedSIPPacket.sendto, ReceivedSIPPacket.sendtoport, ReceivedSIPPacket.receivedport, ReceivedSIPPacket.transport)
                     ' Check if it contains a SIP packet and a valid
                     ' IP address to send it to.
                     ' ---------------------------------------------------------------
                     ' ------------------------------------------------------
-                    If SendPacket.message.Length > 0 AndAlso SendPacket.sendto <> "" AndAlso SendPacket.sendto <> "0.0.0.0" AndAlso SendPacket.transport = "UDP" Then
-                        Dim byData As Byte() = System.Text.Encoding.UTF8.GetBytes(SendPacket.message)
+                    If Reply.message.Length > 0 AndAlso Reply.sendto <> "" AndAlso Reply.sendto <> "0.0.0.0" AndAlso Reply.transport = "UDP" Then
+                        Dim byData As Byte() = System.Text.Encoding.UTF8.GetBytes(Reply.message)
                         If Logging > 1 Then
                             ' Write Log
-                            LogWriter(writer, "SIP req. to   : " & SendPacket.sendto & ":" & SendPacket.sendtoport & " (UDP) - " & Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & vbCrLf & vbCrLf & SendPacket.message)
+                            LogWriter(writer, "SIP req. to   : " & Reply.sendto & ":" & Reply.sendtoport & " (UDP) - " & Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & vbCrLf & vbCrLf & Reply.message)
                             ' -------------------------------------------------------------------------------------------
                         End If
                         ' Send response datagram back
-                        udplistener.Send(byData, byData.Length, SendPacket.sendto, SendPacket.sendtoport)
+                        udplistener.Send(byData, byData.Length, Reply.sendto, Reply.sendtoport)
                     End If
 
                 End If
@@ -283,7 +282,7 @@ Partial Public Class TSRServer
 
         Public Sub ProcessThread()
             Dim myClient As TcpClient = Nothing
-            Dim myHTTPClientThead As System.Threading.Thread
+            Dim myHTTPClientThread As System.Threading.Thread
             Dim myHTTPClientConnection As HTTPSession.ProcessRequestClass
             Dim EndPointAddr As IPEndPoint
             ' ------------------------------------
@@ -298,9 +297,9 @@ Partial Public Class TSRServer
                         ' Process the request
                         EndPointAddr = myClient.Client.RemoteEndPoint
                         myHTTPClientConnection = New ProcessRequestClass(myClient)
-                        myHTTPClientThead = New System.Threading.Thread(AddressOf myHTTPClientConnection.ProcessRequest)
-                        myHTTPClientThead.IsBackground = True
-                        myHTTPClientThead.Start()
+                        myHTTPClientThread = New System.Threading.Thread(AddressOf myHTTPClientConnection.ProcessRequest)
+                        myHTTPClientThread.IsBackground = True
+                        myHTTPClientThread.Start()
                     End If
                     ' ----------------------------------------------
                 Catch e As Exception
@@ -318,19 +317,18 @@ Partial Public Class TSRServer
 
     End Class
 
-    Private Shared Function SocketUsed(ByVal Procotol As String, ByVal IPAddr As String, ByVal Prt As String) As String
+    Private Shared Function SocketUsed(ByVal Protocol As String, ByVal IPAddr As String, ByVal Prt As String) As String
         ' Get the Port - Process Name List
         SocketUsed = ""
-        Dim ProcessesList As New Hashtable
-        Dim ProcessID As New Hashtable
+        Dim SocketOwners As New Hashtable
         Dim myprocess As Process
-        Dim myprocessesList As New Hashtable
+        Dim ProcessNames As New Hashtable
         Dim myProcesses() As Process = System.Diagnostics.Process.GetProcesses()
         Dim psi As New ProcessStartInfo()
         Dim outStream As StreamReader
-        Dim PID(), line, state, Local_Addr, Local_Port, Remote_Addr, Remote_Port, Proto As String
-        Dim IPv6 As Boolean
-        Dim WriteLine As Integer
+        Dim Fields(), line, state, Local_Addr, Local_Port, Local_EndPoint, Owner_PID, Proto As String
+        Dim NoState As Boolean
+        Dim HeaderLine As Integer
         ' -----------------------------------------------------------------------
         psi.CreateNoWindow = True ' We don't need a new window
         psi.WindowStyle = ProcessWindowStyle.Hidden
@@ -340,7 +338,7 @@ Partial Public Class TSRServer
         psi.Arguments = "-ano"
 
         For Each pr As Process In myProcesses
-            myprocessesList.Add(pr.Id.ToString, If(pr.MainWindowTitle = "", pr.ProcessName, pr.MainWindowTitle))
+            ProcessNames.Add(pr.Id.ToString, If(pr.MainWindowTitle = "", pr.ProcessName, pr.MainWindowTitle))
         Next
         ' -----------------------------------------------------------------------
         ' Execute the shell command netstat
@@ -350,11 +348,11 @@ Partial Public Class TSRServer
             outStream = myprocess.StandardOutput
             Using outStream
                 ' ------------------------------------------------------------------
-                For WriteLine = 0 To 2
+                For HeaderLine = 0 To 2
                     ' Skip the heading line and the two empty lines that
                     ' netstat lists first
                     outStream.ReadLine()
-                Next WriteLine
+                Next HeaderLine
                 ' ------------------------------------------------------------------
                 Do While Not outStream.EndOfStream
                     Try
@@ -363,22 +361,22 @@ Partial Public Class TSRServer
                             line = line.Replace("  ", " ")
                         End While
                         ' Parse the line
-                        PID = line.Split(CChar(" "))
-                        If PID.Length > 1 Then
-                            Remote_Addr = PID(1).Trim
-                            state = PID(3).Trim
-                            IPv6 = If(PID(2).Trim <> "*:*", False, True)
-                            If Remote_Addr.Contains("[") = False Then
-                                If state = "LISTENING" OrElse IPv6 Then
-                                    Proto = PID(0).ToUpper.Trim
-                                    Local_Addr = Remote_Addr.Split(":").GetValue(0)
-                                    Local_Port = Remote_Addr.Split(":").GetValue(1)
-                                    Remote_Port = If(IPv6, PID(3).Trim, PID(4).Trim)
-                                    If Not ProcessesList.ContainsKey(Remote_Addr & ":" & Proto) Then
-                                        ProcessesList.Add(Remote_Addr & ":" & Proto, If(myprocessesList.ContainsKey(Remote_Port), myprocessesList(Remote_Port), "Unknown"))
+                        Fields = line.Split(" ")
+                        If Fields.Length > 1 Then
+                            Local_EndPoint = Fields(1).Trim
+                            state = Fields(3).Trim
+                            NoState = Fields(2).Trim = "*:*"
+                            If Local_EndPoint.Contains("[") = False Then
+                                If state = "LISTENING" OrElse NoState Then
+                                    Proto = Fields(0).ToUpper.Trim
+                                    Local_Addr = Local_EndPoint.Split(":").GetValue(0)
+                                    Local_Port = Local_EndPoint.Split(":").GetValue(1)
+                                    Owner_PID = If(NoState, Fields(3).Trim, Fields(4).Trim)
+                                    If Not SocketOwners.ContainsKey(Local_EndPoint & ":" & Proto) Then
+                                        SocketOwners.Add(Local_EndPoint & ":" & Proto, If(ProcessNames.ContainsKey(Owner_PID), ProcessNames(Owner_PID), "Unknown"))
                                     End If
-                                    If Local_Addr <> "0.0.0.0" AndAlso Not ProcessesList.ContainsKey(Local_Port & ":" & Proto) Then
-                                        ProcessesList.Add(Local_Port & ":" & Proto, If(myprocessesList.ContainsKey(Remote_Port), myprocessesList(Remote_Port), "Unknown"))
+                                    If Local_Addr <> "0.0.0.0" AndAlso Not SocketOwners.ContainsKey(Local_Port & ":" & Proto) Then
+                                        SocketOwners.Add(Local_Port & ":" & Proto, If(ProcessNames.ContainsKey(Owner_PID), ProcessNames(Owner_PID), "Unknown"))
                                     End If
                                 End If
                             End If
@@ -393,12 +391,12 @@ Partial Public Class TSRServer
         Catch
         End Try
         ' -----------------------------------------------------------------------------------------------
-        If ProcessesList.ContainsKey(IPAddr & ":" & Prt & ":" & Procotol) Then
-            SocketUsed = ProcessesList(IPAddr & ":" & Prt & ":" & Procotol)
-        ElseIf ProcessesList.ContainsKey("0.0.0.0:" & Prt & ":" & Procotol) Then
-            SocketUsed = ProcessesList("0.0.0.0:" & Prt & ":" & Procotol)
+        If SocketOwners.ContainsKey(IPAddr & ":" & Prt & ":" & Protocol) Then
+            SocketUsed = SocketOwners(IPAddr & ":" & Prt & ":" & Protocol)
+        ElseIf SocketOwners.ContainsKey("0.0.0.0:" & Prt & ":" & Protocol) Then
+            SocketUsed = SocketOwners("0.0.0.0:" & Prt & ":" & Protocol)
         End If
-        If IPAddr = "0.0.0.0" AndAlso SocketUsed = "" Then SocketUsed = ProcessesList(Prt & ":" & Procotol)
+        If IPAddr = "0.0.0.0" AndAlso SocketUsed = "" Then SocketUsed = SocketOwners(Prt & ":" & Protocol)
 
     End Function
 
