@@ -8,7 +8,6 @@ Partial Public Class TSRServer
 
     Partial Public Class HTTPSession
         Private Shared Function SaveRoutes(ByVal Parameters As Collections.Hashtable) As String
-            Dim arr As New Collections.Hashtable
             If Not UseSQLServer Then
                 Try
                     ' Single quotes are doubled so that a prefix containing an apostrophe cannot
@@ -21,14 +20,14 @@ Partial Public Class TSRServer
                         row(0).Item("RegEx") = Parameters.Item("regex")
                         row(0).Item("URI") = Parameters.Item("uri")
                     Else
-                        Dim tmpDR As DataRow = RoutesTable.NewRow
+                        Dim AddedRow As DataRow = RoutesTable.NewRow
                         ' Columns are set by position, so the table's column order must stay
                         ' Prefix, RegEx, URI.
-                        tmpDR.Item(0) = Parameters.Item("prefix")
-                        tmpDR.Item(1) = Parameters.Item("regex")
-                        tmpDR.Item(2) = Parameters.Item("uri")
-                        tmpDR.Item(3) = CStr(Parameters.Item("prefix")).Length
-                        RoutesTable.Rows.Add(tmpDR)
+                        AddedRow.Item(0) = Parameters.Item("prefix")
+                        AddedRow.Item(1) = Parameters.Item("regex")
+                        AddedRow.Item(2) = Parameters.Item("uri")
+                        AddedRow.Item(3) = CStr(Parameters.Item("prefix")).Length
+                        RoutesTable.Rows.Add(AddedRow)
                     End If
 
                     ' Changes are accepted before CommitDB, so every row reaches it in the
@@ -231,7 +230,6 @@ Partial Public Class TSRServer
                 If returnCode <> 0 Then
                     LogWriter(writer, "Settings saved but service start mode could not be changed...")
                 End If
-                encrypt = Nothing
             Catch ex As Exception
                 ' Any failure is logged and reported as False. The backup made above is left in
                 ' place.

@@ -35,8 +35,8 @@ Partial Public Class TSRServer
             Dim showfrmdetails As Boolean = True
             Dim MsgBoxOut As String = "<br />" & ControlChars.CrLf &
                                       "<table class=""mytable"" width=""678""><tr><td class=""bga""><div id=""Message"" style=""font-size: 10pt; font-family: Arial, Serif;"">&nbsp;%Message%&nbsp;</div></td></tr></table>"
-            Dim Mystring As String
-            Dim Mydata As String = ""
+            Dim RowPrefix As String
+            Dim RouteList As String = ""
             Dim Routes As String
             Dim regx As String = "^.*$"
             Dim uri As String = ""
@@ -49,9 +49,9 @@ Partial Public Class TSRServer
                      "<td style=""width: 481px; vertical-align: top;"">"
 
             'Constant RouteEntry Panel 
-            Dim RouteEntry As String = ""
-            Dim entry As New EmbeddedResourceReader
-            RouteEntry = entry.GetFromResources("TSRServer.RouteEntry.txt")
+            Dim RouteEntryPanel As String = ""
+            Dim ResourceReader As New EmbeddedResourceReader
+            RouteEntryPanel = ResourceReader.GetFromResources("TSRServer.RouteEntry.txt")
 
             If UseSQLServer = 0 Then
 
@@ -71,34 +71,31 @@ Partial Public Class TSRServer
                 End If
 
                 If RowsFound > 0 Then
-                    Dim array As Integer = 1
                     For i As Integer = 0 To RowsFound - 1
                         Dim hit As Boolean = False
-                        Mystring = ""
-                        Mystring = Trim(If(IsDBNull(row(i)(0)), "", row(i)(0)))
-                        If Mystring = prefix OrElse (showfrmdetails AndAlso prefix = "") Then
+                        RowPrefix = Trim(If(IsDBNull(row(i)(0)), "", row(i)(0)))
+                        If RowPrefix = prefix OrElse (showfrmdetails AndAlso prefix = "") Then
                             showfrmdetails = False
-                            prefix = Mystring
+                            prefix = RowPrefix
                             regx = Trim(If(IsDBNull(row(i)(1)), "^.*$", row(i)(1)))
                             uri = Trim(If(IsDBNull(row(i)(2)), "", row(i)(2)))
                             hit = True
                         End If
-                        Mydata = Mydata &
+                        RouteList = RouteList &
                                  "<tr>" &
                                  "<td class=""bga"" style=""text-align: left;""><font face=""Arial"" size=""2"">" &
-                                 "<a href=""Routes?pfx=" & WebUtility.HtmlEncode(Mystring) & """>" &
-                                 If(hit, "<b>", "") & WebUtility.HtmlEncode(Mystring) & If(hit, "</b>", "") & "</a></font></td>" &
-                                 "<td class=""bga"" align=""center"" width=""20""><a href=""/Routes?pdx=" & WebUtility.HtmlEncode(Mystring) & """>" &
+                                 "<a href=""Routes?pfx=" & WebUtility.HtmlEncode(RowPrefix) & """>" &
+                                 If(hit, "<b>", "") & WebUtility.HtmlEncode(RowPrefix) & If(hit, "</b>", "") & "</a></font></td>" &
+                                 "<td class=""bga"" align=""center"" width=""20""><a href=""/Routes?pdx=" & WebUtility.HtmlEncode(RowPrefix) & """>" &
                                  "<img src=""delete.png"" alt=""Delete"" align=""absmiddle"" border=""0"" height=""16"" width=""16"" onmouseover=""Delete_On_MouseOver();""></a></td>" &
                                  "</tr>"
-                        array += 1
                     Next
                 End If
-                If Not Mydata = "" Then
-                    Mydata = "<table class=""sortable"" style=""display: block; height: 271px; overflow: auto; width: 188px; border-width: 1px; border-spacing: 2px; border-color: #FFFFFF; border-collapse: collapse; background-color: #FFFFFF"">" &
-                             "<tr><td class=""bgb"" align=""center"" colspan=""3"" width=""184""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr>" & Mydata & "</table>"
+                If Not RouteList = "" Then
+                    RouteList = "<table class=""sortable"" style=""display: block; height: 271px; overflow: auto; width: 188px; border-width: 1px; border-spacing: 2px; border-color: #FFFFFF; border-collapse: collapse; background-color: #FFFFFF"">" &
+                             "<tr><td class=""bgb"" align=""center"" colspan=""3"" width=""184""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr>" & RouteList & "</table>"
                 Else
-                    Mydata = "<table class=""mytable"" width=""100%""><tr><td class=""bgb"" align=""center""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr></table>&nbsp;No matching record found"
+                    RouteList = "<table class=""mytable"" width=""100%""><tr><td class=""bgb"" align=""center""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr></table>&nbsp;No matching record found"
                     Message = "There is not any route profile matching filter criteria."
                 End If
                 If Message = "" AndAlso RowsFound = 0 Then Message = "Routes table could not be found in TSRServer.db"
@@ -123,38 +120,37 @@ Partial Public Class TSRServer
                             If Not command.CommandText = "" Then
                                 Using reader As SqlDataReader = command.ExecuteReader
                                     If reader.HasRows Then
-                                        Dim array As Integer = 1
-                                        While array <= 20 AndAlso reader.Read()
+                                        Dim RowNumber As Integer = 1
+                                        While RowNumber <= 20 AndAlso reader.Read()
                                             Dim hit As Boolean = False
-                                            Mystring = ""
-                                            Mystring = Trim(If(reader(0) Is DBNull.Value OrElse reader(0) Is Nothing, "", reader(0)))
-                                            If Mystring = prefix OrElse (showfrmdetails AndAlso prefix = "") Then
+                                            RowPrefix = Trim(If(reader(0) Is DBNull.Value OrElse reader(0) Is Nothing, "", reader(0)))
+                                            If RowPrefix = prefix OrElse (showfrmdetails AndAlso prefix = "") Then
                                                 showfrmdetails = False
-                                                prefix = Mystring
+                                                prefix = RowPrefix
                                                 regx = Trim(If(reader(1) Is DBNull.Value OrElse reader(1) Is Nothing, "^.*$", reader(1)))
                                                 uri = Trim(If(reader(2) Is DBNull.Value OrElse reader(2) Is Nothing, "", reader(2)))
                                                 hit = True
                                             End If
-                                            Mydata = Mydata &
+                                            RouteList = RouteList &
                                                      "<tr>" &
                                                      "<td class=""bga"" style=""text-align: left;""><font face=""Arial"" size=""2"">" &
-                                                     "<a href=""Routes?pfx=" & WebUtility.HtmlEncode(Mystring) & """>" &
-                                                     If(hit, "<b>", "") & WebUtility.HtmlEncode(Mystring) & If(hit, "</b>", "") & "</a></font></td>" &
-                                                     "<td class=""bga"" align=""center"" width=""20""><a href=""/Routes?pdx=" & WebUtility.HtmlEncode(Mystring) & """>" &
+                                                     "<a href=""Routes?pfx=" & WebUtility.HtmlEncode(RowPrefix) & """>" &
+                                                     If(hit, "<b>", "") & WebUtility.HtmlEncode(RowPrefix) & If(hit, "</b>", "") & "</a></font></td>" &
+                                                     "<td class=""bga"" align=""center"" width=""20""><a href=""/Routes?pdx=" & WebUtility.HtmlEncode(RowPrefix) & """>" &
                                                      "<img src=""delete.png"" alt=""Delete"" align=""absmiddle"" border=""0"" height=""16"" width=""16"" onmouseover=""Delete_On_MouseOver();""></a></td>" &
                                                      "</tr>"
-                                            array += 1
+                                            RowNumber += 1
                                         End While
-                                        If array > 20 AndAlso reader.Read() Then
+                                        If RowNumber > 20 AndAlso reader.Read() Then
                                             Message = "There are more than 20 records matching your criteria, be more specific."
                                         End If
                                     End If
                                 End Using
-                                If Not Mydata = "" Then
-                                    Mydata = "<table class=""sortable"" style=""display: block; height: 271px; overflow: auto; width: 188px; border-width: 1px; border-spacing: 2px; border-color: #FFFFFF; border-collapse: collapse; background-color: #FFFFFF"">" &
-                                             "<tr><td class=""bgb"" align=""center"" colspan=""3"" width=""184""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr>" & Mydata & "</table>"
+                                If Not RouteList = "" Then
+                                    RouteList = "<table class=""sortable"" style=""display: block; height: 271px; overflow: auto; width: 188px; border-width: 1px; border-spacing: 2px; border-color: #FFFFFF; border-collapse: collapse; background-color: #FFFFFF"">" &
+                                             "<tr><td class=""bgb"" align=""center"" colspan=""3"" width=""184""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr>" & RouteList & "</table>"
                                 Else
-                                    Mydata = "<table class=""mytable"" width=""100%""><tr><td class=""bgb"" align=""center""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr></table>&nbsp;No matching record found"
+                                    RouteList = "<table class=""mytable"" width=""100%""><tr><td class=""bgb"" align=""center""><font color=""#FFFFFF"" face=""Arial"" size=""2""><b>Prefix</b></font></td></tr></table>&nbsp;No matching record found"
                                     Message = "There is not any route profile matching filter criteria."
                                 End If
                             Else
@@ -168,9 +164,9 @@ Partial Public Class TSRServer
                 End Try
             End If
 
-            Routes += RouteEntry
-            If Not Mydata = "" Then
-                Routes = Routes.Replace("%routelist%", Mydata)
+            Routes += RouteEntryPanel
+            If Not RouteList = "" Then
+                Routes = Routes.Replace("%routelist%", RouteList)
             Else
                 Routes = Routes.Replace("%routelist%", "&nbsp;")
             End If
@@ -206,7 +202,7 @@ Partial Public Class TSRServer
                 Dim extension As String = Regex.Match(httpRequest, "([^\.]+\.)([^\.]+)($)", RegexOptions.RightToLeft).Groups(2).Value
                 ' see if it exists into the hashtable
                 If ContentTypes.ContainsKey(extension) Then
-                    Return CType(ContentTypes(extension), String)
+                    Return ContentTypes(extension)
                 Else
                     Return "text/html"
                 End If
@@ -224,13 +220,13 @@ Partial Public Class TSRServer
 
                 Dim HTTPmethod As String
                 Dim HTTPcommand As String = "" 'keeps complete HTTP request incl. HTTP header
-                Dim LoginEPcheckIn As String = ""
+                Dim RequestLogID As String = ""
                 Dim SocketBuffer(1023) As Byte
                 Dim NumOfBytes As Integer
                 Dim SourceStream As New StringBuilder
 
                 Try
-                    serverSockStream = New NetworkStream(MyHTTPclient.Client, CType(-1, FileAccess), True)
+                    serverSockStream = New NetworkStream(MyHTTPclient.Client, FileAccess.ReadWrite, True)
                     serverSockStream.ReadTimeout = 10000
                     serverSockStream.WriteTimeout = 10000
 
@@ -263,22 +259,22 @@ Partial Public Class TSRServer
                     Try
                         If Regex.IsMatch(HTTPcommand, "Cookie\s*:(.*)LogID=(.*)[\r|$]", RegexOptions.Multiline) Then 'Is LogID included in HTTP request ?
 
-                            LoginEPcheckIn = Regex.Match(HTTPcommand, "Cookie\s*:(.*)LogID=(.*)[\r|$]", RegexOptions.Multiline).Groups(2).ToString 'Get LogID contents
+                            RequestLogID = Regex.Match(HTTPcommand, "Cookie\s*:(.*)LogID=(.*)[\r|$]", RegexOptions.Multiline).Groups(2).ToString 'Get LogID contents
 
-                            If LoginEPcheckIn = LoginEP Then 'yes it's ok !
+                            If RequestLogID = LogID Then 'yes it's ok !
 
                                 Dim RequestedURI As String = ""
-                                Dim HTTPopts As String = ""
-                                Dim HTTPCArray() As String = HTTPcommand.Trim.Split(" ")
-                                HTTPmethod = HTTPCArray(0).Trim.ToUpper
+                                Dim QueryString As String = ""
+                                Dim RequestWords() As String = HTTPcommand.Trim.Split(" ")
+                                HTTPmethod = RequestWords(0).Trim.ToUpper
                                 If HTTPmethod.Equals("GET") OrElse HTTPmethod.Equals("POST") Then
 
-                                    RequestedURI = HTTPCArray(1).Trim
+                                    RequestedURI = RequestWords(1).Trim
                                     If RequestedURI.StartsWith("/") Then
                                         RequestedURI = RequestedURI.Substring(1)
                                     End If
                                     If RequestedURI.Contains("?") Then ' Get the parameters if any
-                                        HTTPopts = RequestedURI.Split("?").GetValue(1).ToString
+                                        QueryString = RequestedURI.Split("?").GetValue(1).ToString
                                         RequestedURI = RequestedURI.Split("?").GetValue(0).ToString.ToLowerInvariant
                                     End If
 
@@ -296,15 +292,15 @@ Partial Public Class TSRServer
                                     End If
 
 
-                                    Dim Themessagebody As String = ""
+                                    Dim FormData As String = ""
                                     Select Case RequestedURI.ToLowerInvariant
                                         Case "counters"
                                             If Regex.IsMatch(HTTPcommand, "Reset=Reset") Then
-                                                Themessagebody = "Clear"
+                                                FormData = "Clear"
                                             End If
                                         Case "routes"
                                             If HTTPmethod.Equals("POST") Then
-                                                Themessagebody = Regex.Split(HTTPcommand, ControlChars.CrLf & ControlChars.CrLf).GetValue(1).ToString.
+                                                FormData = Regex.Split(HTTPcommand, ControlChars.CrLf & ControlChars.CrLf).GetValue(1).ToString.
                                                                     Replace("+", " ").
                                                                     Replace("%3a", ":").
                                                                     Replace("%3b", ";").
@@ -334,18 +330,18 @@ Partial Public Class TSRServer
                                                                     Replace("%21", "!").
                                                                     Replace("%40", "@")
                                             Else
-                                                Themessagebody = HTTPopts
+                                                FormData = QueryString
                                             End If
                                         Case "log"
                                             If Regex.IsMatch(HTTPcommand, "Clear=Clear") Then
-                                                Themessagebody = "Clear"
+                                                FormData = "Clear"
                                             End If
                                         Case "settings"
                                             If HTTPmethod.Equals("POST") Then
                                                 If Regex.IsMatch(HTTPcommand, "Reset=Reset") Then
-                                                    Themessagebody = "Reset"
+                                                    FormData = "Reset"
                                                 Else
-                                                    Themessagebody = Regex.Split(HTTPcommand, ControlChars.CrLf & ControlChars.CrLf).GetValue(1).ToString.
+                                                    FormData = Regex.Split(HTTPcommand, ControlChars.CrLf & ControlChars.CrLf).GetValue(1).ToString.
                                                         Replace("%3a", ":").
                                                         Replace("%3b", ";").
                                                         Replace("%3A", ":").
@@ -355,22 +351,22 @@ Partial Public Class TSRServer
 
                                     End Select
 
-                                    If Themessagebody = "" Then
+                                    If FormData = "" Then
                                         sendHTMLResponse(RequestedURI)
                                     Else
-                                        sendHTMLResponse(RequestedURI & ";;" & Themessagebody)
+                                        sendHTMLResponse(RequestedURI & ";;" & FormData)
                                     End If
                                 Else
                                     sendHTMLResponse("Error")
                                 End If
                             Else 'Login attempt on HTTP server
-                                Dim thePWD As String = Regex.Match(HTTPcommand, "Password=(.*)").Groups(1).ToString.Replace("&Login=Login", "")
-                                If Not thePWD = HTTPServerPassword Then
+                                Dim EnteredPassword As String = Regex.Match(HTTPcommand, "Password=(.*)").Groups(1).ToString.Replace("&Login=Login", "")
+                                If Not EnteredPassword = HTTPServerPassword Then
                                     WritetoEventLog("HTTP Server login failed from " & MyHTTPclient.Client.RemoteEndPoint.ToString.Split(":").GetValue(0) & ", requesting login", EventLogEntryType.Warning)
                                     If Logging Then LogWriter(writer, DateAndTime.Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - HTTP Server login failed from " & MyHTTPclient.Client.RemoteEndPoint.ToString & ", requesting login" & vbCrLf)
                                     sendHTMLResponse("SendLogin")
                                 Else
-                                    LoginEP = LoginEPcheckIn
+                                    LogID = RequestLogID
                                     sendHTMLResponse("Default")
                                 End If
                             End If

@@ -18,11 +18,10 @@ Partial Public Class TSRServer
             Private Sub sendHTMLResponse(ByVal httpRequest As String)
 
                 Dim htmlResponse As Byte() = {}
-                Dim RefererURL As String = ""
-                Dim substitution As String = ""
+                Dim FormData As String = ""
 
                 If Regex.Split(httpRequest, ";;").Length = 2 Then
-                    RefererURL = Regex.Split(httpRequest, ";;").GetValue(1)
+                    FormData = Regex.Split(httpRequest, ";;").GetValue(1)
                     httpRequest = Regex.Split(httpRequest, ";;").GetValue(0)
 
                 End If
@@ -33,12 +32,12 @@ Partial Public Class TSRServer
 
                     ElseIf httpRequest.ToLowerInvariant = "routes" Then
 
-                        Dim temp As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.RouteEntry.Scripts.txt")
+                        Dim Scripts As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.RouteEntry.Scripts.txt")
 
-                        If RefererURL <> "" _
-                            AndAlso (RefererURL.Contains("Save=Save") _
-                            OrElse RefererURL.Contains("Filter=Filter") OrElse RefererURL.Contains("pdx=") OrElse RefererURL.Contains("pfx=")) Then
-                            Dim options() As String = RefererURL.Replace(vbCrLf, "").Split("&")
+                        If FormData <> "" _
+                            AndAlso (FormData.Contains("Save=Save") _
+                            OrElse FormData.Contains("Filter=Filter") OrElse FormData.Contains("pdx=") OrElse FormData.Contains("pfx=")) Then
+                            Dim options() As String = FormData.Replace(vbCrLf, "").Split("&")
                             Dim form As Collections.Hashtable = New Collections.Hashtable
                             Dim key As String
                             Dim value As String
@@ -57,28 +56,28 @@ Partial Public Class TSRServer
                             Next
 
                             If form.ContainsKey("prefix") Then
-                                Dim err As String = SaveRoutes(form)
-                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", temp & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", form.Item("prefix"), err) & TabFooter)
+                                Dim Result As String = SaveRoutes(form)
+                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", Scripts & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", form.Item("prefix"), Result) & TabFooter)
 
                             ElseIf form.ContainsKey("pdx") Then
-                                Dim err As String = DeleteRoute(form.Item("pdx"))
-                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", temp & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", "", err) & TabFooter)
+                                Dim Result As String = DeleteRoute(form.Item("pdx"))
+                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", Scripts & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", "", Result) & TabFooter)
 
                             ElseIf form.ContainsKey("pfx") Then
-                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", temp & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", form.Item("pfx"), "Route for prefix '" & form.Item("pfx") & "' selected.") & TabFooter)
+                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", Scripts & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", form.Item("pfx"), "Route for prefix '" & form.Item("pfx") & "' selected.") & TabFooter)
 
                             Else
-                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", temp & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes(form.Item("selection"), "", "") & TabFooter)
+                                htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", Scripts & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes(form.Item("selection"), "", "") & TabFooter)
 
                             End If
 
                         Else
 
-                            htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", temp & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", "", "") & TabFooter)
+                            htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader.Replace("<li id=""selected"">", "<li>").Replace("<li><a href=""Routes"">Routes", "<li id=""selected""><a href=""Routes"">Routes").Replace("</head>", Scripts & "</head>").Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") & DisplayRoutes("", "", "") & TabFooter)
                         End If
 
                     ElseIf httpRequest.ToLowerInvariant = "counters" Then
-                        If RefererURL <> "" AndAlso PerformanceCounterInitialized Then
+                        If FormData <> "" AndAlso PerformanceCounterInitialized Then
                             Try
                                 SIPReqRecvdCnt.RawValue = 0
                                 SIPReqRecvdRateCnt.RawValue = 0
@@ -100,9 +99,9 @@ Partial Public Class TSRServer
                     ElseIf httpRequest.ToLowerInvariant() = "settings" Then
                         Dim ErrMessage As String = ""
 
-                        If RefererURL <> "" AndAlso RefererURL.Contains("Save=Save") Then
+                        If FormData <> "" AndAlso FormData.Contains("Save=Save") Then
 
-                            Dim options() As String = RefererURL.Replace(vbCrLf, "").Split("&")
+                            Dim options() As String = FormData.Replace(vbCrLf, "").Split("&")
                             Dim form As Collections.Hashtable = New Collections.Hashtable
                             Dim key As String
                             Dim value As String
@@ -125,15 +124,11 @@ Partial Public Class TSRServer
 
                             StartupMode = form.Item("startupmode")
 
-                            Dim numberPattern As New Regex("[a-z]", RegexOptions.IgnoreCase)
-
                             Dim oldListenPort As Integer = ListenPort
                             Dim oldHTTPPort As Integer = HTTPServerPort
 
-                            Dim oldStartupMode As Integer = 0
-
                             Dim saveHTTPPort As Boolean = False
-                            Dim checkUDPPort As String = ""
+                            Dim PortUser As String = ""
 
 
                             'Commit settings
@@ -154,7 +149,6 @@ Partial Public Class TSRServer
 
                                 Try
                                     HTTPServerPort = form.Item("httpserverport")
-                                    Int16.TryParse(ListenPort, NumberStyles.Integer, Nothing, oldStartupMode)
                                 Catch
                                     HTTPServerPort = oldHTTPPort
                                 End Try
@@ -167,11 +161,11 @@ Partial Public Class TSRServer
 
                                 If HTTPServerPort <> oldHTTPPort Or Not HTTPServerEnabled Then
 
-                                    checkUDPPort = SocketUsed("TCP", "0.0.0.0", HTTPServerPort)
+                                    PortUser = SocketUsed("TCP", "0.0.0.0", HTTPServerPort)
 
-                                    If checkUDPPort <> "" Then
+                                    If PortUser <> "" Then
 
-                                        ErrMessage = "Selected HTTP TCP port " & HTTPServerPort & " is being used by " & checkUDPPort & ". Choose another port."
+                                        ErrMessage = "Selected HTTP TCP port " & HTTPServerPort & " is being used by " & PortUser & ". Choose another port."
                                         HTTPServerPort = oldHTTPPort
 
                                     Else
@@ -190,10 +184,10 @@ Partial Public Class TSRServer
 
                             If ListenPort <> oldListenPort Then
 
-                                checkUDPPort = SocketUsed("UDP", "0.0.0.0", ListenPort)
+                                PortUser = SocketUsed("UDP", "0.0.0.0", ListenPort)
 
-                                If checkUDPPort <> "" Then
-                                    ErrMessage = "Selected SIP UDP port " & ListenPort & " is being used by " & checkUDPPort & ". Choose another port."
+                                If PortUser <> "" Then
+                                    ErrMessage = "Selected SIP UDP port " & ListenPort & " is being used by " & PortUser & ". Choose another port."
                                     ListenPort = oldListenPort
                                 Else
                                     If Logging Then
@@ -318,17 +312,17 @@ Partial Public Class TSRServer
                             ErrMessage = "Configure TekSIP Route Server"
                         End If
 
-                        Dim temp As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.Settings.Scripts.txt")
+                        Dim Scripts As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.Settings.Scripts.txt")
                         htmlResponse = System.Text.Encoding.ASCII.GetBytes(TabHeader _
                             .Replace("<li id=""selected"">", "<li>") _
                             .Replace("<li><a href=""Settings"">Settings", "<li id=""selected""><a href=""Settings"">Settings") _
-                            .Replace("</head>", temp & "</head>") _
+                            .Replace("</head>", Scripts & "</head>") _
                             .Replace("<body>", "<body onBeforeUnload=""return ConfirmTransition()"">") _
                             & DisplaySettings(ErrMessage) & TabFooter)
 
                     ElseIf httpRequest.ToLowerInvariant() = "log" Then
 
-                        If RefererURL <> "" Then
+                        If FormData <> "" Then
                             Try
 
                                 Dim elog As New EventLog
@@ -343,10 +337,10 @@ Partial Public Class TSRServer
 
                     ElseIf httpRequest.ToLowerInvariant() = "counters" OrElse httpRequest.ToLowerInvariant() = "default" Then
 
-                        If RefererURL <> "" Then
+                        If FormData <> "" Then
 
-                            If RefererURL.Contains("=") Then
-                                Dim options() As String = RefererURL.Replace(vbCrLf, "").Split("&")
+                            If FormData.Contains("=") Then
+                                Dim options() As String = FormData.Replace(vbCrLf, "").Split("&")
                                 Dim form As Collections.Hashtable = New Collections.Hashtable
                                 Dim key As String
                                 Dim value As String
@@ -391,13 +385,13 @@ Partial Public Class TSRServer
                                                     "Last-Modified: " & Date.Now.ToUniversalTime.ToString("R", MyCultureInfo) & vbCrLf & _
                                                     "Date: " & Date.Now.ToUniversalTime.ToString("R", MyCultureInfo) & vbCrLf & _
                                                     "Content-Length: " & htmlResponse.Length & vbCrLf & _
-                                                    "Content-Type: " & getContentType(httpRequest) & vbCrLf & _
+                                                    "Content-Type: " & contentType & vbCrLf & _
                                         If(httpRequest <> "SendLogin", "", "Set-Cookie: LogID=" & Generatehash(System.Text.Encoding.ASCII.GetBytes(Date.Now.ToLongDateString & MyHTTPclient.Client.RemoteEndPoint.ToString.Split(":").GetValue(0).ToString)) & vbCrLf) & _
                         "Expires: " & If(contentType.Contains("html") = False, Date.Now.AddMinutes(3).ToString("r", MyCultureInfo), "-1") & vbCrLf & vbCrLf
 
                     'transmit HTTP response
                     If MyHTTPclient.Client.Connected Then
-                        Dim stringData As [Byte]() = System.Text.Encoding.ASCII.GetBytes(httpResponse)
+                        Dim stringData As Byte() = System.Text.Encoding.ASCII.GetBytes(httpResponse)
                         serverSockStream.Write(stringData, 0, stringData.Length)
 
 
@@ -410,8 +404,8 @@ Partial Public Class TSRServer
                 Catch ex As Exception
 
                     Try
-                        Dim temp As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.error.html")
-                        htmlResponse = (System.Text.Encoding.ASCII.GetBytes(temp.Replace("%error%", ex.Message)))
+                        Dim ErrorPage As String = (New EmbeddedResourceReader).GetFromResources("TSRServer.error.html")
+                        htmlResponse = (System.Text.Encoding.ASCII.GetBytes(ErrorPage.Replace("%error%", ex.Message)))
 
                         Dim res As String = "HTTP/1.0 500 Internal Server Error" & vbCrLf & _
                                  "Server: TekWeb HTTP Server " & My.Application.Info.Version.ToString() & vbCrLf & _
@@ -419,7 +413,7 @@ Partial Public Class TSRServer
                                  "Content-Length: " & htmlResponse.Length & vbCrLf & _
                                  "Content-Type: text/html" & vbCrLf & vbCrLf
 
-                        Dim stringData As [Byte]() = System.Text.Encoding.ASCII.GetBytes(res)
+                        Dim stringData As Byte() = System.Text.Encoding.ASCII.GetBytes(res)
                         If MyHTTPclient.Client.Connected Then
                             serverSockStream.Write(stringData, 0, stringData.Length)
                             serverSockStream.Write(htmlResponse, 0, htmlResponse.Length)

@@ -120,7 +120,7 @@ Partial Public Class TSRServer
     Private Shared ContentTypes As Hashtable = New Hashtable
     Private Shared httpMenuOptions As Hashtable = New Hashtable
 
-    Private Shared LoginEP As String = "127.0.0.1"
+    Private Shared LogID As String = "127.0.0.1"
 
     Private Shared EventType As Hashtable = New Hashtable
 
