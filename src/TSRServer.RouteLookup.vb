@@ -284,10 +284,10 @@ Partial Public Class TSRServer
         Return Output
     End Function
     Function ContainsIPforVia(ByVal InputString As String, ByVal IPString As String) As Boolean
-        Dim Matches As Regex = New Regex("([UDP|TCP]\s+)([a-z|A-Z|0-9|\.|\-]+)(\s|;|:)")
+        Dim ViaHostMatching As Regex = New Regex("([UDP|TCP]\s+)([a-z|A-Z|0-9|\.|\-]+)(\s|;|:)")
         Try
-            For Each Match As Match In Matches.Matches(InputString)
-                If Match.Groups(2).Value.ToString = IPString Then Return True
+            For Each Found As Match In ViaHostMatching.Matches(InputString)
+                If Found.Groups(2).Value = IPString Then Return True
             Next
         Catch
             Return False
@@ -297,10 +297,10 @@ Partial Public Class TSRServer
 
     End Function
     Shared Function ContainsIP(ByVal InputString As String, ByVal IPString As String) As Boolean
-        Dim Matches As Regex = New Regex("(^|.)(\b\d{1,3}\.\d{1,3}\.\d{1,3}\.\d{1,3}\b)(.?)")
+        Dim IPMatching As Regex = New Regex("(^|.)(\b\d{1,3}\.\d{1,3}\.\d{1,3}\.\d{1,3}\b)(.?)")
         Try
-            For Each Match As Match In Matches.Matches(InputString)
-                If Match.Groups(2).Value.ToString = IPString Then Return True
+            For Each Found As Match In IPMatching.Matches(InputString)
+                If Found.Groups(2).Value = IPString Then Return True
             Next
         Catch
             Return False

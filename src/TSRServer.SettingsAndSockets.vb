@@ -284,7 +284,6 @@ Partial Public Class TSRServer
             Dim myClient As TcpClient = Nothing
             Dim myHTTPClientThread As System.Threading.Thread
             Dim myHTTPClientConnection As HTTPSession.ProcessRequestClass
-            Dim EndPointAddr As IPEndPoint
             ' ------------------------------------
             Do While HTTPServerRunning
                 ' ------------------------------------
@@ -295,7 +294,6 @@ Partial Public Class TSRServer
                     ' ----------------------------------------------
                     If HTTPServerRunning Then
                         ' Process the request
-                        EndPointAddr = myClient.Client.RemoteEndPoint
                         myHTTPClientConnection = New ProcessRequestClass(myClient)
                         myHTTPClientThread = New System.Threading.Thread(AddressOf myHTTPClientConnection.ProcessRequest)
                         myHTTPClientThread.IsBackground = True

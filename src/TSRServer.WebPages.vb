@@ -319,7 +319,7 @@ Partial Public Class TSRServer
                 ' last ">" that has a character after it. For example, "Bad <prefix 44> here"
                 ' gives "prefix 44". With no match, group 2 is empty, so the row shows an empty
                 ' message.
-                Dim regEx As New System.Text.RegularExpressions.Regex("(.<)(.+)(>.)")
+                Dim MessageMatching As New System.Text.RegularExpressions.Regex("(.<)(.+)(>.)")
 
                 If EventList.Entries.Count > 0 Then
                     Dim iCounter As Int32 = 0
@@ -334,7 +334,7 @@ Partial Public Class TSRServer
                         If EventList.Entries(i).Source = "TSRServer" Then
                             AppEventDesc = EventList.Entries(i).Message
                             If AppEventDesc.Contains("ArgumentException") Then
-                                AppEventDesc = regEx.Match(AppEventDesc).Groups(2).Value
+                                AppEventDesc = MessageMatching.Match(AppEventDesc).Groups(2).Value
                             End If
                             ' The message is encoded after extraction so that the angle brackets
                             ' in it are not read as markup.
