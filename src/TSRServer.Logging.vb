@@ -264,10 +264,10 @@ Partial Public Class TSRServer
             Catch ex As ThreadAbortException
                 If StopSIPThreads Then Exit While
             Catch ex As SocketException
-                ' 10004 is the Winsock interrupted-call error raised when the socket closes during
+                ' SocketError.Interrupted (10004) is the error raised when the socket closes during
                 ' Receive. It is not logged. Other socket errors are logged only at level 3 (High)
                 ' or above.
-                If Not StopSIPThreads AndAlso Logging > 2 AndAlso ex.ErrorCode <> 10004 Then
+                If Not StopSIPThreads AndAlso Logging > 2 AndAlso ex.ErrorCode <> SocketError.Interrupted Then
                     If Developer Then
                         LogWriter(writer, Now.ToString("dd.MM.yyyy HH:mm:ss.fff") & " - Debug Message (SIPUDPListener-Socket): " & vbNewLine & vbNewLine & ex.ToString() & vbNewLine)
                     Else
